@@ -88,10 +88,10 @@ Public Class ClassCommObex
 
                 Dim temp_cmd_desc As String = ""
                 Dim temp_retval As String = ""
-                If ResultUnitArray.Length > 7 Then
+                If ResultUnitArray.Length > 8 Then
                     temp_cmd_desc = Trim(ResultUnitArray(8)).Replace("""", "")
                 End If
-                If ResultUnitArray.Length > 8 Then
+                If ResultUnitArray.Length > 9 Then
                     temp_retval = Trim(ResultUnitArray(9)).Replace("""", "")
                 End If
                 ' Column 1 is upper-cased and split at "-": the part before is the key, and the
@@ -122,7 +122,7 @@ Public Class ClassCommObex
         FileClose(1)
     End Sub  'Initialize_CommP2K
 
-    Public Function ChooseCommMode(ByVal Mode As String) As Integer
+    Public Shared Function ChooseCommMode(ByVal Mode As String) As Integer
         Dim NewMode As String
         NewMode = New String(ControlChars.NullChar, 256)
 

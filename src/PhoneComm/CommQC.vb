@@ -784,7 +784,8 @@ NoDataReceived:
         End If
     End Select
 
-    If (PhoneCommLogging) Then
+    ' Closed by the Log token that opened it, as SETPHONECOMMLOGGINGMODE may change the mode.
+    If (LogState = "YES") Then
       PrintLine(1, "Function return value: " & CStr(FunctionInterface))
       PrintLine(1, "StringOut value: " & StringOut)
       FileClose(1)

@@ -4,7 +4,7 @@ Namespace PhoneComm
 ''' <summary>
 ''' The hidden listCRCArray and SerialPort come from the designer part.
 ''' </summary>
-Friend Class FormMain
+Public Class FormMain
     Inherits System.Windows.Forms.Form
 
 End Class

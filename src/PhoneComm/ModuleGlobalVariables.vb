@@ -1,5 +1,5 @@
 Namespace PhoneComm
-Module ModuleGlobalVariables
+Public Module ModuleGlobalVariables
 
 #Region " Common Variables "
 
