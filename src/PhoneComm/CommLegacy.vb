@@ -60,8 +60,10 @@ Public Class CommLegacy
 #Region "Function Call Type Interface"
     Public Function FunctionInterface(ByVal Cmd As String, ByVal HexIn As String, ByRef HexOut As String, ByRef FullSendData As String, ByRef FullReturnData As String, ByVal WritePort As Boolean) As Integer
         ' Cmd must be the name of a public method here taking these five arguments, such as
-        ' "RAW_DATA". Otherwise CallByName throws.
-        FunctionInterface = CallByName(Me, Cmd, CallType.Method, HexIn, HexOut, FullSendData, FullReturnData, WritePort)
+        ' "RAW_DATA". Otherwise the call throws. The outputs are copied back through the array.
+        Dim Args() As Object = {HexIn, HexOut, FullSendData, FullReturnData, WritePort}
+        FunctionInterface = CompilerServices.NewLateBinding.LateCall(Me, Nothing, Cmd, Args, Nothing, Nothing, New Boolean() {False, True, True, True, False}, False)
+        HexOut = Args(1) : FullSendData = Args(2) : FullReturnData = Args(3)
     End Function
 #End Region
 

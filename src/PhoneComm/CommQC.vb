@@ -500,6 +500,7 @@ NoDataReceived:
     End If
 
     FinalString = FinalString & TempString
+    TempString = ""
     GoTo NoDataReceived
 
   End Function
@@ -1190,15 +1191,15 @@ PackageData: 'Set Return values
       '* QC.
       '************************************************************************
       SeedResult = "1111111111111111"
-      ' CRCData starts as the 00FF mask and later holds each table entry. SeedResult is the 16-bit
-      ' running register, all ones at the start. The bit loops read positions 1 to 16 of each
-      ' string, with position 1 as the most significant bit.
-      CRCData = Dec2Bin((CLng(Val("&H" + "00FF" + "&H"))))
+      ' CRCData is set to the 00FF mask for each byte and then holds that byte's table entry.
+      ' SeedResult is the 16-bit running register, all ones at the start. The bit loops read
+      ' positions 1 to 16 of each string, with position 1 as the most significant bit.
 
       'Load the table if necessary
       If Not CRC_Array_Loaded Then Call LoadCRCArray()
       ' Load the first two hex numbers of the InputString into CharHex
       For Loop_Renamed = 1 To NumberOfBytes
+        CRCData = Dec2Bin((CLng(Val("&H" + "00FF" + "&H"))))
         BinIn = ""
 
         ' Prefixing "00" makes each input byte a 16-bit value with a zero upper byte. The XOR with
