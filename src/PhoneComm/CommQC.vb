@@ -668,7 +668,7 @@ NoDataReceived:
       Case "USB_GETINTERFACEHANDLE"
         State = UCase(GetTokenValue(StringIn, "DoRetry", "|"))
         SkipLoop = CInt(Val(GetTokenValue(StringIn, "SkipLoop", "|")))
-        dumDevice = CStr(Val(GetTokenValue(StringIn, "DeviceToFind", "|")))
+        dumDevice = GetTokenValue(StringIn, "DeviceToFind", "|")
         If (dumDevice = "") Then
           dumDevice = "ANY"
         End If
