@@ -78,7 +78,7 @@ Public Class Engine
             Dim ParamType As Type = Params(i).ParameterType
             If ParamType.IsByRef Then ParamType = ParamType.GetElementType()
             If i < Args.Count Then
-                Values(i) = If(ParamType.IsEnum, [Enum].ToObject(ParamType, CInt(Args(i))), Convert.ChangeType(Args(i), ParamType))
+                Values(i) = Convert.ChangeType(Args(i), ParamType)
             ElseIf Params(i).IsOptional Then
                 Values(i) = Params(i).DefaultValue
             ElseIf ParamType.IsValueType Then

@@ -41,15 +41,16 @@ Module ModuleUSB
     End Function
 
     ''' <summary>
-    ''' Waits up to CmdTimeout for a reply. A QC frame read ends at 7E, except for DIAGMODE.
-    ''' Returns 3 with the reply in HexOut, or -3 when nothing came.
+    ''' Waits up to CmdTimeout for a reply, which the drivers give as hex text (every caller passes
+    ''' RawBytes False). A QC frame read ends at 7E, except for DIAGMODE. Returns 3 with the reply
+    ''' in HexOut, or -3 when nothing came.
     ''' </summary>
     Public Function ReceiveUSB(ByVal CmdType As String, ByRef HexOut As String, ByVal RawBytes As Boolean) As Integer
         Dim StopData As String = ""
 
         Try
             If UseReadFunction = 2 And CmdType <> "DIAGMODE" Then StopData = "7E"
-            HexOut = ReadUSB(CmdTimeout, UseReadFunction, StopData, RawBytes)
+            HexOut = ReadUSB(CmdTimeout, UseReadFunction, StopData)
             If Len(HexOut) Then Return 3
         Catch ex As Exception
         End Try
@@ -63,7 +64,7 @@ Module ModuleUSB
         Dim Data As String = ""
 
         Try
-            Data = ReadUSB(CmdTimeout, CommandType, "", False)
+            Data = ReadUSB(CmdTimeout, CommandType, "")
         Catch ex As Exception
         End Try
         PollData &= Data
@@ -80,9 +81,9 @@ Module ModuleUSB
             If ClearBuffer And GNPODriverInitialized Then
                 USBClearInputBuffer()
             ElseIf ClearBuffer Then
-                ReadUSB(0, CommandType, "", False)
+                ReadUSB(0, CommandType, "")
             Else
-                TempBufferData &= ReadUSB(0, CommandType, "", False)
+                TempBufferData &= ReadUSB(0, CommandType, "")
             End If
         Catch ex As Exception
         End Try
@@ -91,27 +92,19 @@ Module ModuleUSB
     ''' <summary>
     ''' One read from the initialized driver, as upper-case hex text; "" with no driver.
     ''' </summary>
-    Private Function ReadUSB(ByVal TimeOut As Single, ByVal CommandType As Integer, ByVal StopData As String, ByVal RawBytes As Boolean) As String
+    Private Function ReadUSB(ByVal TimeOut As Single, ByVal CommandType As Integer, ByVal StopData As String) As String
         Dim Buffer As String = New String(vbNullChar, 30000)
         Dim Count As Integer = Len(Buffer)
         Dim Queue As Integer
-        Dim Data As String = ""
 
         If GNPODriverInitialized Then
             USBReadData(Buffer, CShort(Count), CShort(TimeOut), StopData & vbNullChar)
         ElseIf PSTDriverInitialized Then
             PSTReadData(Buffer, Count, TimeOut, CommandType, DeviceNumber)
-        ElseIf MLinkDriverInitialized And RawBytes Then
-            M_LinkRecvBinData(Buffer, Count, TimeOut, DeviceNumber - 1)
         ElseIf MLinkDriverInitialized Then
             M_LinkRecvTestCmd(Buffer, Count, TimeOut, Queue, DeviceNumber - 1, CommandType)
         End If
-        Buffer = Left(Buffer, InStr(Buffer & vbNullChar, vbNullChar) - 1)
-        If Not RawBytes Then Return UCase(Buffer)
-        For Each c As Char In Buffer
-            Data &= Dec2Hex(Asc(c), 1)
-        Next
-        Return Data
+        Return UCase(Left(Buffer, InStr(Buffer & vbNullChar, vbNullChar) - 1))
     End Function
 
     ''' <summary>
