@@ -481,17 +481,19 @@ Public Class ClassCommObex
         command = "83002CCB" & con_id.ToString("X8") & "420019782D6F6265782F666F6C6465722D6C697374696E67004A000B424c5545524f4f4d"
         data = ""
         ' Only the first request carries the listing type header. Follow-ups send just the
-        ' connection id and obex_id, and the loop repeats until a reply starts with A0.
+        ' connection id and obex_id, and the loop repeats while the reply starts with 90 (continue).
         Do
             result = DoCommandOBEX(command, response)
-            ' Substring(6) skips the 3-byte reply header: 1 response code and 2 length bytes.
-            data &= strip_data(response.Substring(6))
+            ' Mid from 7 skips the 3-byte reply header: 1 response code and 2 length bytes. An
+            ' empty reply gives "".
+            data &= strip_data(Mid(response, 7))
             command = "830013CB" & con_id.ToString("X8") & obex_id
-        Loop While response.Substring(0, 2) <> "A0"
+        Loop While response.StartsWith("90")
         data = ConvertXMLTostringsheet(data)
-        ' This flag is set even when the conversion fails, so get_remote_filesize then relies on
-        ' whatever xmlDS holds.
-        dataset_valid = True
+        ' The listing is valid only when it converted. A reply that does not convert fails
+        ' validation, unless the transfer itself already failed.
+        dataset_valid = data IsNot Nothing
+        If Not dataset_valid And result > 0 Then result = TCStatusP2K.Fail_ValidateCmdP2K
 
         Return result
     End Function 'read_directory
@@ -509,12 +511,22 @@ Public Class ClassCommObex
                 data &= input.Substring(6, chars)
                 input = input.Substring(length * 2)
             ElseIf input.Substring(0, 2) = "49" Then
-                ' Parsing stops at the first 49 marker. Nothing from that marker or after it is
-                ' added to the returned data.
+                ' The 49 (end of body) header carries the last chunk, sized as a 48. Parsing stops
+                ' after it.
+                data &= input.Substring(6, (Hex2Dec(input.Substring(2, 4)) - 3) * 2)
                 input = ""
             Else
-                ' Unrecognised bytes are skipped one at a time until a 48 or 49 marker is found.
-                input = input.Substring(2) 'bad data
+                ' Any other header is skipped whole, as its id tells: C0 to FF carry 4 bytes, 80 to
+                ' BF 1 byte, and the rest a 2-byte length that counts the id and itself, so at
+                ' least 3.
+                length = Hex2Dec(input.Substring(0, 2)) And &HC0
+                If length = &HC0 Then
+                    input = input.Substring(10)
+                ElseIf length = &H80 Then
+                    input = input.Substring(4)
+                Else
+                    input = input.Substring(Math.Max(Hex2Dec(input.Substring(2, 4)), 3) * 2)
+                End If
             End If
         End While
         Return data
@@ -528,7 +540,7 @@ Public Class ClassCommObex
             Dim temp As String = Nothing
             read_directory(temp)
         End If
-        If Not xmlDS Is Nothing Then
+        If Not xmlDS Is Nothing AndAlso xmlDS.Tables.Count > 1 Then
 
             Dim table As DataTable = xmlDS.Tables(1)
             With table
@@ -570,7 +582,7 @@ Public Class ClassCommObex
             Next
             str_return = str_header + vbCrLf
             For Each rw As DataRow In xmlDS.Tables(1).Rows
-                Dim value As String
+                Dim value As Object
                 For Each value In rw.ItemArray
                     str_return = str_return & value & vbTab
                 Next
@@ -711,7 +723,7 @@ Public Class ClassCommObex
             Obex_resp = DoCommandOBEX(command, response)
 
 
-            packets.append_data(strip_data(response.Substring(6)))
+            packets.append_data(strip_data(Mid(response, 7)))
             command = "83CB" & con_id.ToString("X8")
 
             command &= obex_id
@@ -724,7 +736,8 @@ Public Class ClassCommObex
             progress_form.AsyncShowProgress(packets.bytesreceived, totalsize + 1)
         Loop While response.StartsWith("90")
         progress_form.AsyncClose()
-        packets.write_file()
+        ' The local file is written only when the phone ends the transfer with A0 (success).
+        If response.StartsWith("A0") Then packets.write_file()
 
         packets = Nothing
 
@@ -786,7 +799,7 @@ Public Class ClassCommObex
             Dim length As Integer
             Dim read As Integer
 
-            filestream = New System.IO.FileStream(filename, System.IO.FileMode.Open)
+            filestream = New System.IO.FileStream(filename, System.IO.FileMode.Open, System.IO.FileAccess.Read)
             filesize = 0
             ' A final read of 0 bytes still adds an empty buffer, so the last packet never has
             ' data. Example: 2500 bytes with 978 per packet gives buffers of 978, 978, 544 and 0,
@@ -841,17 +854,17 @@ Public Class ClassCommObex
         Public ReadOnly Property timeheader() As String
             Get
                 Dim time As String
-                time = Ascii2Hex(fileinfo.LastWriteTime.Year.ToString("D4"))
-                time &= Ascii2Hex(fileinfo.LastWriteTime.Month.ToString("D2"))
-                time &= Ascii2Hex(fileinfo.LastWriteTime.Day.ToString("D2"))
+                time = Ascii2Hex(fileinfo.LastWriteTimeUtc.Year.ToString("D4"))
+                time &= Ascii2Hex(fileinfo.LastWriteTimeUtc.Month.ToString("D2"))
+                time &= Ascii2Hex(fileinfo.LastWriteTimeUtc.Day.ToString("D2"))
                 time &= "54"
-                time &= Ascii2Hex(fileinfo.LastWriteTime.Hour.ToString("D2"))
-                time &= Ascii2Hex(fileinfo.LastWriteTime.Minute.ToString("D2"))
-                time &= Ascii2Hex(fileinfo.LastWriteTime.Second.ToString("D2"))
+                time &= Ascii2Hex(fileinfo.LastWriteTimeUtc.Hour.ToString("D2"))
+                time &= Ascii2Hex(fileinfo.LastWriteTimeUtc.Minute.ToString("D2"))
+                time &= Ascii2Hex(fileinfo.LastWriteTimeUtc.Second.ToString("D2"))
                 time &= "5A"
                 ' Header length 19 (0013) is the 3 header bytes plus 16 single-byte characters: 8
-                ' date digits, 1 separator, 6 time digits and 1 closing byte. The time comes from
-                ' the local file's last write time.
+                ' date digits, 1 separator, 6 time digits and 1 closing byte. The time is the local
+                ' file's last write time in UTC, which the closing Z marks.
                 time = "440013" & time
                 Return time
             End Get

@@ -33,9 +33,9 @@ Public Class ClassRASDIAL
             newProcess.StartInfo.FileName = "rasdial.exe"
             Select Case DUNCallType
                 Case DUNType.DUN_CALL
-                    newProcess.StartInfo.Arguments = " " & InterfaceName & " /PHONE:" & PhoneNumber
+                    newProcess.StartInfo.Arguments = " """ & InterfaceName & """ /PHONE:" & PhoneNumber
                 Case DUNType.DUN_TERMINATE
-                    newProcess.StartInfo.Arguments = " " & InterfaceName & " /DISCONNECT"
+                    newProcess.StartInfo.Arguments = " """ & InterfaceName & """ /DISCONNECT"
             End Select
 
             newProcess.StartInfo.UseShellExecute = False
@@ -51,16 +51,17 @@ Public Class ClassRASDIAL
 
             ' ReadToEnd returns only once rasdial closes its output, so the result is final.
             ReturnString = newProcess.StandardOutput.ReadToEnd
+            newProcess.WaitForExit()
             Select Case DUNCallType
                 Case DUNType.DUN_CALL
                     ' Only the text "Remote Access error" marks a failure. Any other output counts
                     ' as success, and the exit code is not checked.
                     If ReturnString.Contains("Remote Access error") = True Then
                         CallStatus = DUNCallStatus.DUN_CONNECTION_FAILED
-                        ' Takes the text between the 19-character marker and the first "-"
-                        ' anywhere in the output. For example, "Remote Access error 691 - ..."
-                        ' gives 691. A failed conversion goes to the Catch.
-                        CallErrorNumber = Mid(ReturnString, InStr(1, ReturnString, "Remote Access error") + 19, InStr(1, ReturnString, "-") - InStr(1, ReturnString, "Remote Access error") - 19)
+                        ' Takes the text between the 19-character marker and the first "-" after
+                        ' it. For example, "Remote Access error 691 - ..." gives 691. A failed
+                        ' conversion goes to the Catch.
+                        CallErrorNumber = Mid(ReturnString, InStr(1, ReturnString, "Remote Access error") + 19, InStr(InStr(1, ReturnString, "Remote Access error"), ReturnString, "-") - InStr(1, ReturnString, "Remote Access error") - 19)
                     Else
                         CallStatus = DUNCallStatus.DUN_CONNECTED
                         CallErrorNumber = 0
@@ -69,7 +70,7 @@ Public Class ClassRASDIAL
                 Case DUNType.DUN_TERMINATE
                     If ReturnString.Contains("Remote Access error") = True Then
                         CallStatus = DUNCallStatus.DUN_DISCONNECTION_FAILED
-                        CallErrorNumber = Mid(ReturnString, InStr(1, ReturnString, "Remote Access error") + 19, InStr(1, ReturnString, "-") - InStr(1, ReturnString, "Remote Access error") - 19)
+                        CallErrorNumber = Mid(ReturnString, InStr(1, ReturnString, "Remote Access error") + 19, InStr(InStr(1, ReturnString, "Remote Access error"), ReturnString, "-") - InStr(1, ReturnString, "Remote Access error") - 19)
                     Else
                         CallStatus = DUNCallStatus.DUN_DISCONNECTED
                         CallErrorNumber = 0
@@ -101,6 +102,7 @@ Public Class ClassRASDIAL
         Catch ex1 As Exception
         End Try
 
+        newProcess.Dispose()
         CallInProcess = False
     End Sub
 

@@ -316,12 +316,13 @@ Public Class ClassCommBoot
                 result = ResponseString
             End If
 
-            ' Entries are joined with "|". The first entry gets no leading separator.
+            ' Entries are the command sent and its reply, joined with "|". The first entry gets no
+            ' leading separator.
             If (SaveCommandtoScriptBuffer = True) Then
                 If (ScriptBuffer = "") Then
-                    ScriptBuffer = CStr(CMD) & "|" & result
+                    ScriptBuffer = Command & "|" & result
                 Else
-                    ScriptBuffer = ScriptBuffer & "|" & CStr(CMD) & "|" & result
+                    ScriptBuffer = ScriptBuffer & "|" & Command & "|" & result
                 End If
             End If
             ' The driver's return code is cast directly. 0 maps to NoErrorP2K, and codes with no
@@ -343,11 +344,14 @@ Public Class ClassCommBoot
             AnsGeneral = PSTGetUSBTransport(TransportType, DeviceNumber, TCProtocolType, 15)
             ' Sent exactly as given, without the STX/ETX framing that CMD adds.
             AnsGeneral = PSTWriteData(Command, Command.Length, DeviceNumber)
+            ' As in CMD, the driver's return code is cast directly.
+            BOOTCMD_WRITEONLY = CType(AnsGeneral, TCStatusP2K)
         ElseIf (MLinkDriverInitialized = True) Then
             AnsGeneral = M_LinkGetUSBTransport(TransportType, SequenceID, 15, DeviceNumber - 1, TCProtocolType)
             AnsGeneral = M_LinkOpenBinHandle(DeviceNumber - 1)
             AnsGeneral = M_LinkSendBinData(Command, Command.Length, DeviceNumber - 1)
             M_LinkCloseBinHandle(DeviceNumber - 1)
+            BOOTCMD_WRITEONLY = CType(AnsGeneral, TCStatusP2K)
         End If
     End Function
 

@@ -329,6 +329,7 @@ Namespace PhoneComm
                 ErrCode = -2
                 If PhoneCommLogging Then
                     PrintLine(1, "Function not specified in input string")
+                    FileClose(1)
                 End If
             Else
                 If (temp_Function <> "M_LINKSTART") Then
@@ -346,6 +347,8 @@ Namespace PhoneComm
                     PrintLine(1, "Calling Function: " & temp_Function)
                 End If
 
+                ' Nothing reaches the driver until it is started; -3 is then returned as it is.
+                If ErrCode <> -3 Then
                 Select Case temp_Function
                     Case "ANNABOBTEST"
                         ErrCode = 1
@@ -377,8 +380,9 @@ Namespace PhoneComm
 
                     Case "M_LINKSIGEXCEP"
 
-                        ErrCode = PC_MLinkSigExcep(temp_wp1)
-                        StringOut = "pErrCode=" & temp_wp1
+                        ' The driver returns the exception text, which follows the error code.
+                        temp_str0 = PC_MLinkSigExcep(temp_wp1)
+                        StringOut = "pErrCode=" & temp_wp1 & "|pExcepStr=" & temp_str0
 
                     Case "M_LINKGETDEVSTRINGDESCR"
                         ' Val reads only a leading number, so a missing or non-numeric token gives
@@ -440,7 +444,8 @@ Namespace PhoneComm
                         temp_TrigDatSz = Val(GetTokenValue(StringIn, "pTDatSz", "|"))
 
                         ErrCode = PC_MLinkStart(temp_ModemSwitch, temp_LoggerState, temp_CircLogBufSize, temp_LogFilename, temp_LogHistorySize, temp_TrigDat, temp_TrigDatSz)
-                        MLinkDriverInitialized = True
+                        ' Only a start that returns 0 marks the driver started.
+                        MLinkDriverInitialized = (ErrCode = 0)
                         StringOut = ""
 
 
@@ -454,7 +459,8 @@ Namespace PhoneComm
                     Case "M_LINKSENDTESTCMD"
                         SeqID = Val(GetTokenValue(StringIn, "DevIndex", "|"))
                         TimeOut = Val(GetTokenValue(StringIn, "cmdType", "|"))
-                        temp_str0 = GetTokenValue(StringIn, "cmdType", "|")
+                        ' The command data, sent with the command type held in TimeOut.
+                        temp_str0 = GetTokenValue(StringIn, "pDatIn", "|")
 
                         ErrCode = PC_MLinkSendTestCmd(temp_str0, SeqID, TimeOut)
                         StringOut = ""
@@ -481,10 +487,12 @@ Namespace PhoneComm
                 End Select
 
                 ' Any nonzero result, including -1 for an unknown function and values returned by
-                ' the driver, adds a pStrErr field after the normal output.
+                ' the driver, adds a pStrErr field, the text for that result, after the normal
+                ' output.
                 If ErrCode <> 0 Then
-                    PC_MLinkGetErrorStr(temp_errCode, TempErrStr)
+                    PC_MLinkGetErrorStr(ErrCode, TempErrStr)
                     StringOut = StringOut & "|pStrErr=" & TempErrStr
+                End If
                 End If
 
                 If PhoneCommLogging Then
@@ -495,7 +503,7 @@ Namespace PhoneComm
             End If
 
             ' The result is 0 or a driver code for driver calls, 1 for the two built-in test
-            ' functions, and -1 or -2 for request errors.
+            ' functions, -1 or -2 for request errors, and -3 before the driver is started.
             FunctionInterface = ErrCode
         End Function
         ''' <summary>

@@ -469,7 +469,8 @@ SkipLine:
     FinalString = ""
     ' Timer counts seconds since midnight and restarts at 0 after 86400. When the deadline would
     ' pass that point, the start is moved back one day. For example, start 86390 with timeout 20
-    ' becomes start -10 and deadline 10.
+    ' becomes start -10 and deadline 10. The time since the start is counted modulo a day, so the
+    ' check holds on either side of midnight.
     StartTime = Timer
     TimeOut = CmdTimeout
     If StartTime + TimeOut >= 86400 Then StartTime = StartTime - 86400
@@ -496,7 +497,7 @@ NoDataReceived:
       End If
       AnsGeneral = USB_Polling(TempString, 2)
       ' On USB, 8 keeps the loop going until the timeout sets 0.
-      If (Timer > StartTime + TimeOut) Then AnsGeneral = 0 Else AnsGeneral = 8
+      If ((Timer - StartTime + 86400) Mod 86400 > TimeOut) Then AnsGeneral = 0 Else AnsGeneral = 8
     End If
 
     FinalString = FinalString & TempString
@@ -561,6 +562,9 @@ NoDataReceived:
       PrintLine(1, "FunctionInterface called with StringIn = " & StringIn)
     End If
 
+    ' Every way out, an early return or an exception included, passes the Finally that closes
+    ' the log.
+    Try
     'Get the function name from the packet
     Funct = UCase(GetTokenValue(StringIn, "Function", "|"))
 
@@ -785,12 +789,14 @@ NoDataReceived:
         End If
     End Select
 
+    Finally
     ' Closed by the Log token that opened it, as SETPHONECOMMLOGGINGMODE may change the mode.
     If (LogState = "YES") Then
       PrintLine(1, "Function return value: " & CStr(FunctionInterface))
       PrintLine(1, "StringOut value: " & StringOut)
       FileClose(1)
     End If
+    End Try
 
   End Function
   '**************************************
@@ -1075,7 +1081,8 @@ ERROR_HANDLER:
         End If
 
         ' With ClearBuffer off, USB replies accumulate in TempBufferData. The reply is then cut to
-        ' start at the latest match: the opcode on RS232, or the full escaped frame on USB.
+        ' the frame from the first match to its closing 7E: the match is the opcode on RS232, or
+        ' the full escaped frame on USB.
         If Not ClearBuffer Then
           If CommMode <> "RS232" Then
             If TempBufferData <> "" Then
@@ -1094,7 +1101,7 @@ ERROR_HANDLER:
             'If pipe location detected, locate the CR in QC.
             EscapeLocation = InStr(PipeLocation, FullReturnData, "7E")
             If EscapeLocation Then
-              FullReturnData = Mid(FullReturnData, PipeLocation, EscapeLocation + 1)
+              FullReturnData = Mid(FullReturnData, PipeLocation, EscapeLocation - PipeLocation + 2)
             End If
           End If
         End If

@@ -158,6 +158,8 @@ Module ModuleCommPort
 		'this is a expiration time of 24 hours.  This roll over the timer,
 		'meaning the timer started at 23:59 pm cmdtimeout delay went pass 0:00
 		'therfore need to adjusted and sync the timeoutpoint with timer.
+		' The waits below count the time since TimeOutPoint modulo a day, so they hold on either
+		' side of midnight.
 		If TimeOutPoint + CmdWaitTime >= 86400 Then
 			'need to adjust time, roll over happen.
 			TimeOutPoint = TimeOutPoint - 86400
@@ -188,7 +190,7 @@ Module ModuleCommPort
                     End If
                 End If
 
-                Do Until BytesToRead >= EntirePacketLength Or Timer > TimeOutPoint + CmdWaitTime
+                Do Until BytesToRead >= EntirePacketLength Or (Timer - TimeOutPoint + 86400) Mod 86400 > CmdWaitTime
                     BytesToRead = ModuleGlobalVariables.FormMainPtr.SerialPort.BytesToRead
                     System.Windows.Forms.Application.DoEvents()
                 Loop
@@ -201,7 +203,7 @@ Module ModuleCommPort
                     BytesToRead = ModuleGlobalVariables.FormMainPtr.SerialPort.BytesToRead
                     System.Windows.Forms.Application.DoEvents()
                     TimeCheck = CSng(Timer)
-                Loop Until (BytesToReadTemp = BytesToRead And BytesToRead <> 0) Or TimeCheck >= TimeOutPoint + CmdWaitTime
+                Loop Until (BytesToReadTemp = BytesToRead And BytesToRead <> 0) Or (TimeCheck - TimeOutPoint + 86400) Mod 86400 >= CmdWaitTime
 
 			Case Else
 				GoTo ReceiveSerialP2K_Fail
@@ -220,7 +222,7 @@ Module ModuleCommPort
 				HexOut = HexOut & Dec2Hex(ModuleGlobalVariables.FormMainPtr.SerialPort.ReadByte, 1)
 			Next n
 			
-			Count = BytesToRead + 1
+			Count = BytesToRead
 			
 			If CommandType = "TestCommand" Then
 				'assuming still first packet, data length that indicate the receiving part will
@@ -253,7 +255,7 @@ Module ModuleCommPort
 				If Count < EntirePacketLength Then
 					BytesToRead = 0
 					' This second wait shares the first deadline and gets no fresh timeout.
-					Do Until BytesToRead >= EntirePacketLength - Count Or Timer > TimeOutPoint + CmdWaitTime
+					Do Until BytesToRead >= EntirePacketLength - Count Or (Timer - TimeOutPoint + 86400) Mod 86400 > CmdWaitTime
 						BytesToRead = ModuleGlobalVariables.FormMainPtr.SerialPort.BytesToRead ''get new response
 						System.Windows.Forms.Application.DoEvents()
 					Loop
@@ -300,6 +302,8 @@ ReceiveSerialP2K_Fail:
         'this is a expiration time of 24 hours.  This roll over the timer,
         'meaning the timer started at 23:59 pm cmdtimeout delay went pass 0:00
         'therfore need to adjusted and sync the timeoutpoint with timer.
+        ' The wait below counts the time since TimeOutPoint modulo a day, so it holds on either
+        ' side of midnight.
         If TimeOutPoint + CmdWaitTime >= 86400 Then
             'need to adjust time, roll over happen.
             TimeOutPoint = TimeOutPoint - 86400
@@ -316,7 +320,7 @@ ReceiveSerialP2K_Fail:
             BytesToRead = ModuleGlobalVariables.FormMainPtr.SerialPort.BytesToRead
             System.Windows.Forms.Application.DoEvents()
             TimeCheck = CSng(Timer)
-        Loop Until (BytesToReadTemp = BytesToRead And BytesToRead <> 0) Or TimeCheck >= TimeOutPoint + CmdWaitTime
+        Loop Until (BytesToReadTemp = BytesToRead And BytesToRead <> 0) Or (TimeCheck - TimeOutPoint + 86400) Mod 86400 >= CmdWaitTime
 
         If BytesToRead = 0 Then
             'nothning to rx
@@ -343,7 +347,8 @@ ReceiveSerialP2K_Fail:
     End Function
 
     ''' <summary>
-    ''' Raises DTR for about 3 seconds of Timer time while still pumping UI events, then lowers it.
+    ''' Raises DTR for about 3 seconds of Timer time, counted across midnight, while still pumping
+    ''' UI events, then lowers it.
     ''' Returns -1 if the port is closed and 1 after the pulse.
     ''' </summary>
     Public Function ToggleDTR() As Integer
@@ -354,7 +359,7 @@ RetryToggle:
             Dim StartTime As Single = CSng(Timer)
             Do
                 System.Windows.Forms.Application.DoEvents()
-            Loop While Timer - StartTime < 3
+            Loop While (Timer - StartTime + 86400) Mod 86400 < 3
             ModuleGlobalVariables.FormMainPtr.SerialPort.DtrEnable = False
         Else
             Return -1

@@ -85,7 +85,9 @@ Module ModuleConversions
                     Case Is >= -2147483648
                         NewNum = CLng(4294967296.0# + DecNum)
                     Case Is >= Long.MinValue
-                        NewNum = CLng(1.8446744073709552E+19 + DecNum)
+                        ' The 64-bit form does not fit a Long, so its 64 digits come straight from
+                        ' the value's own bits.
+                        Return Convert.ToString(DecNum, 2)
                 End Select
             End If
 

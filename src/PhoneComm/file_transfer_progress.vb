@@ -26,6 +26,11 @@ Public Class file_transfer_progress
         ' loop, not the caller's thread.
         Me.m_Thread = New System.Threading.Thread(AddressOf ThreadMain)
         Me.m_Thread.Start()
+        ' Returns once the window exists, so that AsyncClose and AsyncShowProgress can pass their
+        ' work to that thread.
+        Do Until Me.IsHandleCreated Or Not Me.m_Thread.IsAlive
+            System.Threading.Thread.Sleep(10)
+        Loop
     End Sub
 
     ' This function is the entry point of the new thread.
@@ -104,6 +109,8 @@ Public Class file_transfer_progress
 
                 ' Subtracting 15 centres an icon about 30 pixels wide.
                 .DrawIcon(iconn, Me.Width \ 2 - 15, A)
+                iconn.Dispose()
+                FS.Dispose()
             End With
         End Sub
 

@@ -3,7 +3,9 @@
  * port here, so it exports only the entry points the library calls whose arguments are all
  * numeric (Mono cannot marshal the others' ByRef strings), and answers as a driver with one
  * handset attached: initialise, interface-handle, modem, transport, poll-state and shutdown calls
- * report the success codes their callers expect. */
+ * report the success codes their callers expect, and the signal-exception call gives its text. */
+#include <stdio.h>
+#include <stdlib.h>
 
 /* ---- GNPO: success is 2 from USBInitialize, a handle is 1 ---- */
 int USBInitialize(short mode, short window_state) { (void)mode; (void)window_state; return 2; }
@@ -39,6 +41,13 @@ int M_LinkGetUSBTransport(int *transport, int *sequence_id, int device_type, int
     *sequence_id = device_id;
     *protocol = 0;
     return 0;
+}
+/* The text is handed over to the caller, which frees it. No handset signals one here. */
+char *M_LinkSigExcep(int error_number)
+{
+    char *text = malloc(64);
+    snprintf(text, 64, "Error %d: no signal exception", error_number);
+    return text;
 }
 int M_LinkGetConfigDescriptor(int device_id, int *descr, int iparm, int itype)
 {

@@ -59,4 +59,14 @@ Public Class FunctionInterfaceTests
         Assert.Equal(-4, Call_("Function=TESTCMD|Cmd=STATUS", out))
     End Sub
 
+    <Fact>
+    Public Sub ALoggedCallClosesItsLogOnEveryWayOut()
+        Dim out As String = Nothing
+        Assert.Equal(-2, Call_("Log=YES", out))
+        Assert.Equal(-3, Call_("Function=TESTCMD|WritePort=TRUE|Log=YES", out))
+        Assert.ThrowsAny(Of InvalidCastException)(Function() Call_("Function=SETSOCKETSINFO|IP=127.0.0.1|Port=abc|Log=YES", out))
+        Assert.Equal(1, Call_("Function=COM_MODE|Log=YES", out))
+        Assert.Contains("Function return value: -2", IO.File.ReadAllText("PhoneCommLogQC.txt"))
+    End Sub
+
 End Class

@@ -31,12 +31,13 @@ Public Class ProgressAndDialUpTests
     <Fact>
     Public Sub DialUpConnectsKnownEntriesAndHangsUp()
         Dim dun As New ClassRASDIAL
-        dun.InterfaceName = "TestDUN"
+        ' The entry's name holds a space, so it must reach rasdial as one argument.
+        dun.InterfaceName = "Test DUN"
         dun.PhoneNumber = "*99#"
         dun.DUNCallType = ClassRASDIAL.DUNType.DUN_CALL
         dun.DUNRequest()
         Assert.Equal(ClassRASDIAL.DUNCallStatus.DUN_CONNECTED, dun.CallStatus)
-        Assert.Contains("Successfully connected to TestDUN", dun.ReturnString)
+        Assert.Contains("Successfully connected to Test DUN", dun.ReturnString)
         dun.DUNCallType = ClassRASDIAL.DUNType.DUN_TERMINATE
         dun.DUNRequest()
         Assert.Equal(ClassRASDIAL.DUNCallStatus.DUN_DISCONNECTED, dun.CallStatus)

@@ -74,6 +74,23 @@ Public Class SerialLinkTests
     End Sub
 
     <Fact>
+    Public Sub WithClearBufferOffAReadCutsItsFrameFromWhatWaits()
+        Dim out As String = Nothing, hexOut As String = Nothing, back As String = Nothing
+        Run("Function=SETCLEARBUFFERSTATE|State=FALSE", out)
+        ' The replies to STATUS, to 00 00 and to STATUS again wait in the port.
+        Dim Frames As Byte() = {&HC, &H14, &H3A, &H7E, 0, 0, &H47, &HF, &H7E, &HC, &H14, &H3A, &H7E}
+        Using Line As New IO.FileStream("COM7", IO.FileMode.Open, IO.FileAccess.Write)
+            Line.Write(Frames, 0, Frames.Length)
+        End Using
+        Threading.Thread.Sleep(500)
+        Dim Status As CommQC.TCStatusQC = QC.TESTCMD_READONLY(hexOut, back, True)
+        Run("Function=SETCLEARBUFFERSTATE|State=TRUE", out)
+        Run("Function=CLEARGLOBALTEMPBUFFER", out)
+        Assert.Equal(CommQC.TCStatusQC.TCSuccess_DataQC, Status)
+        Assert.Equal("0000470F7E", back)
+    End Sub
+
+    <Fact>
     Public Sub InitializeOpensTheLinkAndUnInitializeClosesIt()
         Dim out As String = Nothing
         Run("Function=CLOSECOMPORT", out)

@@ -49,8 +49,13 @@ Public Class UsbDriverTests
         Dim mlink As CommMLink = ModuleGlobalVariables.CommMLink
         Assert.ThrowsAny(Of Exception)(Function() mlink.FunctionInterface("Function=M_LINKSTART|ums=0", out))
         Assert.Equal(-2, mlink.FunctionInterface("Log=NO", out))
+        Assert.Equal(-2, mlink.FunctionInterface("Log=YES", out))
+        Assert.Equal(-3, mlink.FunctionInterface("Function=M_LINKPOLLSTATE|timeout=5|iState=1|Log=YES", out))
+        Assert.Equal("MLink not started yet", out)
         ModuleGlobalVariables.MLinkDriverInitialized = True
         Assert.Equal(0, mlink.FunctionInterface("Function=M_LINKPOLLSTATE|timeout=5|iState=1", out))
+        Assert.Equal(0, mlink.FunctionInterface("Function=M_LINKSIGEXCEP", out))
+        Assert.Equal("pErrCode=0|pExcepStr=Error 0: no signal exception", out)
         Assert.Equal(0, mlink.FunctionInterface("Function=M_LINKGETUSBTRANSPORT|reqDevType=15|devCnt=2", out))
         Assert.Equal("pDevTransp=0|pSeqID=2|pTcProt=0", out)
         Assert.Equal(0, mlink.FunctionInterface("Function=M_LINKSTOP", out))
@@ -76,6 +81,12 @@ Public Class UsbDriverTests
         Assert.Equal(2, ModuleGlobalVariables.DeviceNumber)
         boot.USB_SetDeviceNumber(1)
         Assert.Equal(0D, boot.ExecTime())
+        ModuleGlobalVariables.SaveCommandtoScriptBuffer = True
+        ModuleGlobalVariables.ScriptBuffer = ""
+        Dim result As String = "none"
+        boot.CMD("PING", "", result)
+        ModuleGlobalVariables.SaveCommandtoScriptBuffer = False
+        Assert.Equal("PING|none", ModuleGlobalVariables.ScriptBuffer)
     End Sub
 
     <Fact>
@@ -92,6 +103,11 @@ Public Class UsbDriverTests
         ' No driver takes the data here, so SendUSB fails (-2) and no answer comes.
         Assert.Equal(ClassCommObex.TCStatusP2K.Fail_NoOKResponse, obex.CMD("OPEN_OBEX", "", result))
         Assert.Equal(ClassCommObex.TCStatusP2K.Fail_SendSerialP2K, obex.CMD("DELETE_FILE", "filename=a.txt", result))
+        Assert.Equal(ClassCommObex.TCStatusP2K.Fail_SendSerialP2K, obex.CMD("READ_DIRECTORY", "", result))
+        ' A GET that gets no successful reply leaves the local file as it was.
+        IO.File.WriteAllText("kept.txt", "local")
+        Assert.Equal(ClassCommObex.TCStatusP2K.Fail_SendSerialP2K, obex.CMD("GET_FILE", "filename=" & IO.Path.GetFullPath("kept.txt"), result))
+        Assert.Equal("local", IO.File.ReadAllText("kept.txt"))
     End Sub
 
 End Class
