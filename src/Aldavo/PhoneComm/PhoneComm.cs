@@ -907,7 +907,7 @@ namespace Aldavo.PhoneComm
                         // Mark current device as disconnected
                         Aldavo.PhoneComm.Device.Device d = null;
                         int i;
-                        for (i = 0; i < m_devices.Count; i++)
+                        for (i = 0; m_devices != null && i < m_devices.Count; i++)
                         {
                             d = (Aldavo.PhoneComm.Device.Device)m_devices[i];
                             if (d.SerialNumber.Equals(pstrSN))
@@ -916,9 +916,13 @@ namespace Aldavo.PhoneComm
                             }
                         }
 
-                        device = (IDevice)d;
-                        d.SetDisconnected();
-                        m_devices[i] = d;
+                        // A serial number not in the list, or no list, marks no device
+                        if (m_devices != null && i < m_devices.Count)
+                        {
+                            device = (IDevice)d;
+                            d.SetDisconnected();
+                            m_devices[i] = d;
+                        }
 
                         NotifyDeviceListeners(ECommandNumber.DEVICE_REMOVED,
                                               device);
@@ -1258,10 +1262,14 @@ namespace Aldavo.PhoneComm
         {
             s_shutdown = true;
 
-            // Save whatever device state is there
-            DeviceStorer storer = new DeviceStorer(this);
-            storer.SaveXMLDevices(m_devices,
-                                  m_activeDevice);
+            // Save whatever device state is there; a list that a started or error event has
+            // already saved and dropped is not written over
+            if (m_devices != null)
+            {
+                DeviceStorer storer = new DeviceStorer(this);
+                storer.SaveXMLDevices(m_devices,
+                                      m_activeDevice);
+            }
 
             m_phoneCommQueue.StopQueue();
         }

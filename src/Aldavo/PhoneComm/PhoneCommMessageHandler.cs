@@ -55,7 +55,8 @@ namespace Aldavo.PhoneComm
 						break;
 
 					case ECommandNumber.GetActiveDevice:
-						if (((IDevice)m_phoneComm.ActiveDevice).IsCatalogsCompatible)
+						// With no active device, a null device is returned
+						if (m_phoneComm.ActiveDevice != null && ((IDevice)m_phoneComm.ActiveDevice).IsCatalogsCompatible)
 						{
 							//make sure all properties are initialized...
 							_ = m_phoneComm.ActiveDevice.NetworkInfo;

@@ -43,6 +43,8 @@ namespace Aldavo.PhoneComm.Device
         // File operations callback
 		private CONA30FileSys_NotifyCallback m_fileOperationNtf = null;
         private static event FileOperationListener CONAFileOperationsCallback;
+		// This device's handler on the static event, which holds the device only weakly
+		private FileOperationListener m_fileOperationsForward = null;
 		private string m_themeFileName = string.Empty;
 		
 		private EDeviceValidity m_deviceValidity = EDeviceValidity.Online;
@@ -111,7 +113,18 @@ namespace Aldavo.PhoneComm.Device
 						m_fileSystemOpen = true;
 						m_fileOperationNtf = new CONA30FileSys_NotifyCallback(OnCONAFileOperationNtf);
 						s_filesys.RegisterNotifyCallback(m_hFileSys, 0u, m_fileOperationNtf);
-						CONAFileOperationsCallback += new FileOperationListener(Device_FileOperations);
+						// Through a weak reference, so that a discarded device is still finalized
+						// and its file system closed.
+						WeakReference weakDevice = new WeakReference(this);
+						m_fileOperationsForward = delegate(ref bool requestCancel, uint dwFunction, uint dwState, uint dwTransferredBytes, uint dwAllBytes)
+						{
+							Device device = weakDevice.Target as Device;
+							if(null != device)
+							{
+								device.Device_FileOperations(ref requestCancel, dwFunction, dwState, dwTransferredBytes, dwAllBytes);
+							}
+						};
+						CONAFileOperationsCallback += m_fileOperationsForward;
 					} 
 					if (PCCSErrors.CONA_OK != status) 
 					{
@@ -181,7 +194,7 @@ namespace Aldavo.PhoneComm.Device
 
 			if(!m_hFileSys.Equals(IntPtr.Zero)) 
 			{
-				CONAFileOperationsCallback -= new FileOperationListener(Device_FileOperations);
+				CONAFileOperationsCallback -= m_fileOperationsForward;
 				s_filesys.RegisterNotifyCallback(m_hFileSys, 1u, m_fileOperationNtf);
 				unsafe 
 				{
@@ -597,7 +610,7 @@ namespace Aldavo.PhoneComm.Device
 					ClientInfoParser parser = new ClientInfoParser(this);
 					parser.ParseInfo(m_clientInfo);
 				}
-				if(!m_deviceModel.StartsWith("NokiaN"))
+				if(null == m_deviceModel || !m_deviceModel.StartsWith("NokiaN"))
 					return false;
 				return true;
 			}
@@ -777,7 +790,8 @@ namespace Aldavo.PhoneComm.Device
 		{
             TRACE.START(this);
             catalogs.MemoryInfo queryMemInfo = new catalogs.MemoryInfo();
-            RunCatalogsRequest(queryMemInfo, ref m_deviceInfo);
+            string strXmlQueryRet = null;
+            RunCatalogsRequest(queryMemInfo, ref strXmlQueryRet);
             List<MemoryStatus> ret = queryMemInfo.MemoryStatus;
             TRACE.END(this);
 
@@ -1331,7 +1345,7 @@ namespace Aldavo.PhoneComm.Device
 			catalogs.StartTransfer st = new Aldavo.PhoneComm.Device.catalogs.StartTransfer(
 				fileName, "install", "toDevice", mimeType,
 				"application", (uint)fi.Length);
-			RunCatalogsRequest(st, ref queryOperationReply);
+			ret = (PCCSErrors)RunCatalogsRequest(st, ref queryOperationReply);
 			if (-1 != st.OperationId)
 			{
 				// Application install data, so finalize transfer
@@ -1388,6 +1402,7 @@ namespace Aldavo.PhoneComm.Device
             // Cleanup
             if( IntPtr.Zero != pApplicationInstallInfo )
             {
+                Marshal.DestroyStructure(pApplicationInstallInfo, typeof(CONAPI_APPLICATION_SIS));
                 Marshal.FreeHGlobal(pApplicationInstallInfo);
             }
                 
@@ -1703,7 +1718,8 @@ namespace Aldavo.PhoneComm.Device
 		/// <returns>Hashvalue of object.</returns>
 		public override int GetHashCode()
 		{
-			return base.GetHashCode();
+			// Equal devices share a serial number, and so its hash
+			return (null == SerialNumber) ? base.GetHashCode() : SerialNumber.GetHashCode();
 		}
 
 		public abstract class InfoParser

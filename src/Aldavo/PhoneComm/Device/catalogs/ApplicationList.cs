@@ -50,7 +50,7 @@ namespace Aldavo.PhoneComm.Device.catalogs
 
                     m_installedApplications.Add(applicationInfo);
                 }
-               
+                error = PCCSErrors.CONA_OK;
             }
             catch(Exception xp)
             {
