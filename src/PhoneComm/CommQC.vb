@@ -19,17 +19,14 @@ Public Class CommQC
 
   Private Sub Initialize_CommQC()
 
-    Dim TestLine, Opcode, Comment As String
+    Dim TestLine, Opcode, Description As String
     Dim DelimitedParams() As String
     Dim Obj_Command_Line As ClassTestCommand
-    Dim Description As String
-    Dim HexIn As String
-    Dim CommandNumber As String
-    Dim Optional_Comment As String
-    Dim ExpectedValue As String
-    Dim VariableStoreLoc As String
+    Dim DataWidth As String
+    Dim RxOpcode As String
+    Dim CommandName As String
 
-    Dim VariableStoreLoc_tmp As String
+    Dim CommandExplanation As String
 
     QCCommandList = New Collection
     Try
@@ -75,49 +72,43 @@ Public Class CommQC
           Opcode = Mid(DelimitedParams(2), 4, Len(DelimitedParams(2)) - 4)
         End If
 
-        If DelimitedParams(2) = "" Then
-          HexIn = ""
-        Else
-          HexIn = Mid(DelimitedParams(2), 4, Len(DelimitedParams(2)) - 4)
-        End If
-
         If DelimitedParams(3) = "" Then
-          ExpectedValue = ""
+          RxOpcode = ""
         Else
-          ExpectedValue = Mid(DelimitedParams(3), 4, Len(DelimitedParams(3)) - 4)
+          RxOpcode = Mid(DelimitedParams(3), 4, Len(DelimitedParams(3)) - 4)
         End If
 
-        Optional_Comment = ""
-        Comment = ""
+        DataWidth = ""
+        Description = ""
         If DelimitedParams.Length > 8 Then
           ' Fields 8 and 9 are optional, and double quotes are removed from them.
-          Optional_Comment = Trim(DelimitedParams(8)).Replace("""", "")
+          DataWidth = Trim(DelimitedParams(8)).Replace("""", "")
         End If
 
         If DelimitedParams.Length > 9 Then
-          Comment = Trim(DelimitedParams(9)).Replace("""", "")
+          Description = Trim(DelimitedParams(9)).Replace("""", "")
         End If
 
-        ' Save variable name
-        Dim varName As String()
+        ' Save command name
+        Dim NameParts As String()
         ' The name is upper-cased to match the UCase lookups in TESTCMD. "Name-5" gives key NAME
         ' with "5" as the second value, and anything after a second dash is ignored.
-        varName = Split(UCase(DelimitedParams(1)), "-")
-        VariableStoreLoc = Trim(varName(0))
+        NameParts = Split(UCase(DelimitedParams(1)), "-")
+        CommandName = Trim(NameParts(0))
 
-        ' Save variable value if there is one
-        VariableStoreLoc_tmp = ""
-        If varName.Length > 1 Then
-          VariableStoreLoc_tmp = Trim(varName(1))
+        ' Save command explanation if there is one
+        CommandExplanation = ""
+        If NameParts.Length > 1 Then
+          CommandExplanation = Trim(NameParts(1))
         End If
 
-        Obj_Command_Line = New ClassTestCommand(VariableStoreLoc, VariableStoreLoc_tmp, HexIn, ExpectedValue, Trim(DelimitedParams(4)).Replace("""", ""), _
+        Obj_Command_Line = New ClassTestCommand(CommandName, CommandExplanation, Opcode, RxOpcode, Trim(DelimitedParams(4)).Replace("""", ""), _
                                                 Trim(DelimitedParams(5)).Replace("""", ""), Trim(DelimitedParams(6)).Replace("""", ""), _
-                                                Trim(DelimitedParams(7)).Replace("""", ""), Optional_Comment, Comment)
+                                                Trim(DelimitedParams(7)).Replace("""", ""), DataWidth, Description)
 
 
         ' Collection keys must be unique; a repeated name raises and stops loading at that line.
-        QCCommandList.Add(Obj_Command_Line, VariableStoreLoc)
+        QCCommandList.Add(Obj_Command_Line, CommandName)
 SkipLine:
       Loop
     Catch ex3 As Exception
@@ -129,90 +120,68 @@ SkipLine:
   'Script Functions
   Public ReadOnly Property COM_DSRState() As Integer
     Get
-      Dim RetStat As Integer
-      ' Assigning a Boolean to Integer gives -1 for True and 0 for False.
-      RetStat = FormMainPtr.SerialPort.DsrHolding And True
-      COM_DSRState = RetStat
+      ' Returning a Boolean as Integer gives -1 for True and 0 for False.
+      Return FormMainPtr.SerialPort.DsrHolding And True
     End Get
   End Property
 
   Public ReadOnly Property COM_IP_PORT() As String
     Get
-      Dim IPPort As String
-      IPPort = GetIPPort()
-      COM_IP_PORT = IPPort
+      Return GetIPPort()
     End Get
   End Property
 
   Public ReadOnly Property COM_BaudRate() As Integer
     Get
-      Dim RetStat As Integer
-      RetStat = mCOM_BaudRate
-      COM_BaudRate = RetStat
+      Return mCOM_BaudRate
     End Get
   End Property
 
   Public ReadOnly Property COM_PortNumber() As Integer
     Get
-      Dim RetStat As Integer
-      RetStat = mCOM_PortNumber
-      COM_PortNumber = RetStat
+      Return mCOM_PortNumber
     End Get
   End Property
 
   Public ReadOnly Property COM_CmdTimeout() As Single
     Get
-      Dim RetStat As Single
-      RetStat = CmdTimeout
-      COM_CmdTimeout = RetStat
+      Return CmdTimeout
     End Get
   End Property
 
   Public ReadOnly Property COM_Mode() As String
     Get
-      Dim RetStat As String
-      RetStat = CommMode
-      COM_Mode = RetStat
+      Return CommMode
     End Get
   End Property
 
   Public ReadOnly Property Sockets_IP() As String
     Get
-      Dim RetStat As String
-      RetStat = SocketsIP
-      Sockets_IP = RetStat
+      Return SocketsIP
     End Get
   End Property
 
   Public ReadOnly Property Sockets_Port() As Integer
     Get
-      Dim RetStat As Integer
-      RetStat = SocketsPort
-      Sockets_Port = RetStat
+      Return SocketsPort
     End Get
   End Property
 
   Public ReadOnly Property Virtual_Port() As Integer
     Get
-      Dim RetStat As Integer
-      RetStat = VirtualPortQC
-      Virtual_Port = RetStat
+      Return VirtualPortQC
     End Get
   End Property
 
   Public ReadOnly Property Command_Format() As String
     Get
-      Dim RetStat As String
-      RetStat = CommandFormat
-      Command_Format = RetStat
+      Return CommandFormat
     End Get
   End Property
 
   Public ReadOnly Property Command_Execution_Time() As String
     Get
-      Dim RetStat As String
-      RetStat = CommandExecutionTime
-      Command_Execution_Time = RetStat
+      Return CommandExecutionTime
     End Get
   End Property
 
@@ -225,11 +194,7 @@ SkipLine:
   '***************************************
   Public Function SetupComPort(ByVal PortNumber As Integer, ByVal BaudRate As Integer) As Integer
 
-    Dim RetStatus As Integer
-
-    RetStatus = SetupPort(PortNumber, BaudRate)
-
-    SetupComPort = RetStatus
+    SetupComPort = SetupPort(PortNumber, BaudRate)
 
   End Function
 
@@ -241,12 +206,8 @@ SkipLine:
   '***************************************
   Public Function CloseComPort() As Integer
 
-    Dim RetStatus As Integer
-
     ' Port 0 with baud rate 0 is how the port is closed.
-    RetStatus = SetupPort(0, 0)
-
-    CloseComPort = RetStatus
+    CloseComPort = SetupPort(0, 0)
 
   End Function
 
@@ -275,11 +236,7 @@ SkipLine:
   '***************************************
   Public Function ToggleDTRLine() As Integer
 
-    Dim RetStatus As Integer
-
-    RetStatus = ToggleDTR()
-
-    ToggleDTRLine = RetStatus
+    ToggleDTRLine = ToggleDTR()
   End Function
   '**************************************
   'FUNCTION: SetClearBufferState
@@ -324,7 +281,6 @@ SkipLine:
   'INPUT PARAMETERS:  - mode to use
   '***************************************
   Public Function SetCommMode(ByVal Mode As String) As Integer
-    Dim result As Integer
     ' BEGIN saves the current mode and forces RS232, and END restores it; neither shuts down USB.
     ' A second BEGIN before END saves RS232, so END then restores RS232.
     If Mode = "BEGINTCSTOHS" Then
@@ -342,8 +298,7 @@ SkipLine:
     If GNPODriverInitialized = True Or PSTDriverInitialized = True Or MLinkDriverInitialized Then
       USB_Shutdown()
     End If
-    result = ChooseCommMode(Mode)
-    SetCommMode = result
+    SetCommMode = ChooseCommMode(Mode)
   End Function
 
   '**************************************
@@ -515,23 +470,17 @@ NoDataReceived:
   '***************************************************************************
   Public Function FunctionInterface(ByVal StringIn As String, ByRef StringOut As String) As Integer
 
-    Dim dataIn As String
-    Dim port As Integer
     Dim PortNumber As Integer
     Dim BaudRate As Integer
     Dim TimeOut As Single
     Dim Funct As String
     Dim IP As String
-    Dim Str As String
+    Dim PortText As String
     Dim CmdFormat As String
     Dim LogMode As String
-    Dim TempString As String
-    Dim VarName As String
-    Dim ReturnVal As Integer
     Dim WindowState As Integer
-    Dim PortNumberSw As Integer
     Dim SkipLoop As Integer
-    Dim dumDevice As String
+    Dim DeviceToFind As String
     Dim Descriptor As String
     Dim PolledData As String
     Dim Mode As String
@@ -540,7 +489,7 @@ NoDataReceived:
 
     ' Response from phone
     Dim PhoneCmd As String
-    Dim PhoneCmdIsRead As String
+    Dim PhoneCmdWritePortToken As String
     Dim PhoneCmdHexIn As String
     Dim PhoneCmdDataOut As String
     Dim PhoneCmdSendData As String
@@ -646,9 +595,9 @@ NoDataReceived:
       Case "SETUPCOMPORT"
         ' Val gives 0 for a missing or non-numeric value, which is the same port number
         ' CloseComPort passes.
-        PortNumberSw = CInt(Val(GetTokenValue(StringIn, "PortNumber", "|")))
+        PortNumber = CInt(Val(GetTokenValue(StringIn, "PortNumber", "|")))
         BaudRate = CInt(Val(GetTokenValue(StringIn, "BaudRate", "|")))
-        FunctionInterface = SetupComPort(PortNumberSw, BaudRate)
+        FunctionInterface = SetupComPort(PortNumber, BaudRate)
         StringOut = ""
 
       Case "CLOSECOMPORT"
@@ -672,15 +621,15 @@ NoDataReceived:
       Case "USB_GETINTERFACEHANDLE"
         State = UCase(GetTokenValue(StringIn, "DoRetry", "|"))
         SkipLoop = CInt(Val(GetTokenValue(StringIn, "SkipLoop", "|")))
-        dumDevice = GetTokenValue(StringIn, "DeviceToFind", "|")
-        If (dumDevice = "") Then
-          dumDevice = "ANY"
+        DeviceToFind = GetTokenValue(StringIn, "DeviceToFind", "|")
+        If (DeviceToFind = "") Then
+          DeviceToFind = "ANY"
         End If
         ' A DoRetry value other than TRUE or FALSE makes no call, and the function returns 0.
         If State = "TRUE" Then
-          FunctionInterface = USB_GetInterfaceHandle(True, SkipLoop, dumDevice)
+          FunctionInterface = USB_GetInterfaceHandle(True, SkipLoop, DeviceToFind)
         ElseIf State = "FALSE" Then
-          FunctionInterface = USB_GetInterfaceHandle(False, SkipLoop, dumDevice)
+          FunctionInterface = USB_GetInterfaceHandle(False, SkipLoop, DeviceToFind)
         End If
         StringOut = ""
 
@@ -701,15 +650,15 @@ NoDataReceived:
         StringOut = "PolledData=" & PolledData
 
       Case "SETSOCKETSINFO"
-        IP = (GetTokenValue(StringIn, "IP", "|"))
-        Str = (GetTokenValue(StringIn, "Port", "|"))
+        IP = GetTokenValue(StringIn, "IP", "|")
+        PortText = GetTokenValue(StringIn, "Port", "|")
         ' Unlike the Val-based parses, CInt raises on a missing or non-numeric Port. The exception
         ' leaves this function, since it has no handler.
-        FunctionInterface = SetSocketsInfo(IP, CInt(Str))
+        FunctionInterface = SetSocketsInfo(IP, CInt(PortText))
         StringOut = ""
 
       Case "SETCOMMANDFORMAT"
-        CmdFormat = (GetTokenValue(StringIn, "Format", "|"))
+        CmdFormat = GetTokenValue(StringIn, "Format", "|")
         FunctionInterface = SetCommandFormat(CmdFormat)
         StringOut = ""
 
@@ -739,8 +688,7 @@ NoDataReceived:
         StringOut = ""
 
       Case "GETGLOBALTEMPBUFFER"
-        VarName = GetGlobalTempBuffer()
-        StringOut = "GetGlobalTempBuffer=" & VarName
+        StringOut = "GetGlobalTempBuffer=" & GetGlobalTempBuffer()
         FunctionInterface = 1
 
       Case "SETFTM6050MODE"
@@ -756,27 +704,26 @@ NoDataReceived:
       Case "TESTCMD"
         PhoneCmd = GetTokenValue(StringIn, "Cmd", "|")
         PhoneCmdHexIn = GetTokenValue(StringIn, "HexIn", "|")
-        PhoneCmdIsRead = UCase(GetTokenValue(StringIn, "WritePort", "|"))
+        PhoneCmdWritePortToken = UCase(GetTokenValue(StringIn, "WritePort", "|"))
         If (PhoneCmd = "") Then
           StringOut = "Cmd parameter not specified in StringIn"
           FunctionInterface = -3
           Exit Function
         End If
-        If (PhoneCmdIsRead = "") Then
+        If (PhoneCmdWritePortToken = "") Then
           StringOut = "WritePort parameter not specified in StringIn"
           FunctionInterface = -4
           Exit Function
         Else
           ' A WritePort value other than TRUE or FALSE leaves PhoneCmdWritePort False, so nothing
           ' is sent.
-          If (PhoneCmdIsRead = "TRUE") Then
+          If (PhoneCmdWritePortToken = "TRUE") Then
             PhoneCmdWritePort = True
-          ElseIf (PhoneCmdIsRead = "FALSE") Then
+          ElseIf (PhoneCmdWritePortToken = "FALSE") Then
             PhoneCmdWritePort = False
           End If
         End If
-        ReturnVal = TESTCMD(PhoneCmd, PhoneCmdHexIn, PhoneCmdDataOut, PhoneCmdSendData, PhoneCmdReceiveData, PhoneCmdWritePort)
-        FunctionInterface = ReturnVal
+        FunctionInterface = TESTCMD(PhoneCmd, PhoneCmdHexIn, PhoneCmdDataOut, PhoneCmdSendData, PhoneCmdReceiveData, PhoneCmdWritePort)
         ' The reply is pipe-delimited name=value pairs, with HexOut, FullSendData and
         ' FullReturnData taken as filled by TESTCMD.
         StringOut = "Cmd=" & PhoneCmd & "|HexIn=" & PhoneCmdHexIn & "|HexOut=" & PhoneCmdDataOut & "|FullSendData=" & PhoneCmdSendData & "|FullReturnData=" & PhoneCmdReceiveData
@@ -928,12 +875,11 @@ ERROR_HANDLER:
   Private Function DoCommandQC(ByVal CmdCode As String, ByVal CmdType As String, ByVal HexIn As String, _
                              ByRef HexOut As String, ByRef FullSendData As String, ByRef FullReturnData As String, ByVal WritePort As Boolean, ByVal PerformWrite As Boolean, ByVal PerformRead As Boolean) As TCStatusQC
 
-    Dim Returned As Integer
     Dim CRCData As String
     Dim ReturnStatus As TCStatusQC
     Dim LogCommandtoFile As Boolean
-    Dim PipeLocation As Integer
-    Dim EscapeLocation As Integer
+    Dim MatchLocation As Integer
+    Dim FrameEndLocation As Integer
     Dim PacketData As String
     CRCData = ""
 
@@ -1093,15 +1039,15 @@ ERROR_HANDLER:
           End If
           ' Comm port buffer may contain mulitple messages; take the latest given the command.
           If CommMode = "RS232" Then
-            PipeLocation = InStr(1, FullReturnData, CmdCode)
+            MatchLocation = InStr(1, FullReturnData, CmdCode)
           Else
-            PipeLocation = InStr(1, FullReturnData, FullSendData)
+            MatchLocation = InStr(1, FullReturnData, FullSendData)
           End If
-          If PipeLocation Then
-            'If pipe location detected, locate the CR in QC.
-            EscapeLocation = InStr(PipeLocation, FullReturnData, "7E")
-            If EscapeLocation Then
-              FullReturnData = Mid(FullReturnData, PipeLocation, EscapeLocation - PipeLocation + 2)
+          If MatchLocation Then
+            'If the match is found, locate the closing 7E.
+            FrameEndLocation = InStr(MatchLocation, FullReturnData, "7E")
+            If FrameEndLocation Then
+              FullReturnData = Mid(FullReturnData, MatchLocation, FrameEndLocation - MatchLocation + 2)
             End If
           End If
         End If
@@ -1163,13 +1109,12 @@ PackageData: 'Set Return values
     Dim BinIn As String
     Dim BinOut As String
     Dim CRCLeft As String
-    Dim CRCRight As String
     Dim HexString As String
     Dim CRCData As String
     Dim CRCResult As String
     Dim SeedResult As String
     Dim NumberOfBytes As Integer
-    Dim Loop_Renamed As Integer
+    Dim LoopIndex As Integer
     Dim CharHex As String
     Dim i As Integer
 
@@ -1205,13 +1150,13 @@ PackageData: 'Set Return values
       'Load the table if necessary
       If Not CRC_Array_Loaded Then Call LoadCRCArray()
       ' Load the first two hex numbers of the InputString into CharHex
-      For Loop_Renamed = 1 To NumberOfBytes
+      For LoopIndex = 1 To NumberOfBytes
         CRCData = Dec2Bin((CLng(Val("&H" + "00FF" + "&H"))))
         BinIn = ""
 
         ' Prefixing "00" makes each input byte a 16-bit value with a zero upper byte. The XOR with
         ' the register therefore changes only its low 8 bits.
-        CharHex = "00" & Mid(HexIn, 2 * Loop_Renamed - 1, 2)
+        CharHex = "00" & Mid(HexIn, 2 * LoopIndex - 1, 2)
 
         BinOut = Dec2Bin((CLng(Val("&H" + CharHex + "&H"))))
 
@@ -1268,12 +1213,12 @@ PackageData: 'Set Return values
       'could call SeedResult variable array subscript 1 - 16; note that vb notation
       'is 0 based so SeedResult ranges from 0 to 15)
 
-      For Loop_Renamed = 1 To 16
-        CharHex = Mid(SeedResult, Loop_Renamed, 1)
+      For LoopIndex = 1 To 16
+        CharHex = Mid(SeedResult, LoopIndex, 1)
         If CharHex = "0" Then
-          Mid(SeedResult, Loop_Renamed, 1) = "1"
+          Mid(SeedResult, LoopIndex, 1) = "1"
         ElseIf CharHex = "1" Then
-          Mid(SeedResult, Loop_Renamed, 1) = "0"
+          Mid(SeedResult, LoopIndex, 1) = "0"
         End If
       Next
 
@@ -1458,7 +1403,7 @@ PackageData: 'Set Return values
 
   'NOTE: This function is depricated. Please use Initialize2 function.
   Public Function Initialize(ByVal DataIn As String, ByRef DataOut As String) As Integer
-    Initialize = CInt(InitializePhoneComm(DataIn, DataOut, "COMMQC"))
+    Initialize = InitializePhoneComm(DataIn, DataOut, "COMMQC")
   End Function
 
   '
