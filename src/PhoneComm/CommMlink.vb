@@ -15,15 +15,13 @@ Namespace PhoneComm
         ''' This gets the driver version text. It returns the driver's result code.
         ''' </summary>
         Public Function PC_MLinkGetVersParm(ByRef [VERSION] As String) As Integer
-            Dim temp_return As Integer
             ' This pre-fills 100 null characters so the driver has room to write. Only the text
             ' before the first null is kept.
             Dim Vers As String = New String(vbNullChar, 100)
 
-            temp_return = M_LinkGetVersParm(Vers)
+            PC_MLinkGetVersParm = M_LinkGetVersParm(Vers)
             ' The result is cut at the first null and trimmed of spaces.
             [VERSION] = Trim(Mid(Vers, 1, InStr(1, Vers, vbNullChar) - 1))
-            PC_MLinkGetVersParm = temp_return
         End Function
 
         ''' <summary>
@@ -32,30 +30,21 @@ Namespace PhoneComm
         ''' </summary>
         Public Function PC_MLinkStart(ByVal ModemSwitch As Integer, ByVal LoggerState As Integer, ByVal CircLogBufSize As Integer, ByVal LogFilename As String, ByVal LogHistorySize As Integer, _
          ByVal MCUDSPLogBuf As String, ByVal MCUDSPLogBufSize As Integer) As Integer
-            'VB.net converted this to load more slowly so ref's cant be called directly as params
-            'so a temp_return function is called to start it up
-            Dim temp_result, temp_ModemSwitch, temp_LoggerState, temp_CircLogBufSize As Integer
             Dim temp_LogFilename As String
 
-            temp_ModemSwitch = ModemSwitch
-            temp_LoggerState = LoggerState
-            temp_CircLogBufSize = CircLogBufSize
             ' The null terminator marks where the string ends for the native driver.
             temp_LogFilename = LogFilename & vbNullChar
 
-            temp_result = M_LinkStart(temp_ModemSwitch, temp_LoggerState, temp_CircLogBufSize, temp_LogFilename, LogHistorySize, MCUDSPLogBuf, MCUDSPLogBufSize)
+            PC_MLinkStart = M_LinkStart(ModemSwitch, LoggerState, CircLogBufSize, temp_LogFilename, LogHistorySize, MCUDSPLogBuf, MCUDSPLogBufSize)
             ' The trigger buffer and its size are kept in module globals for later use, whatever
             ' the driver returned.
             TriggerMCUDSPLogBuf = MCUDSPLogBuf
             TriggerMCUDSPLogBufSize = MCUDSPLogBufSize
 
-            PC_MLinkStart = temp_result
         End Function
 
         Public Function PC_MLinkStop() As Integer
-            Dim temp_result As Integer
-            temp_result = M_LinkStop()
-            PC_MLinkStop = temp_result
+            PC_MLinkStop = M_LinkStop()
         End Function
 
         ''' <summary>
@@ -65,12 +54,10 @@ Namespace PhoneComm
             ' The device list gets a 3000-character buffer. Longer lists need a larger buffer
             ' here.
             Dim Lst As String = New String(vbNullChar, 3000)
-            Dim temp_result As Integer
 
-            temp_result = M_LinkGetDeviceList(Lst)
+            PC_MLinkGetDeviceList = M_LinkGetDeviceList(Lst)
             List = Trim(Mid(Lst, 1, InStr(1, Lst, vbNullChar) - 1))
 
-            PC_MLinkGetDeviceList = temp_result
         End Function
         'only used on mote so far
         '(0 or 1 for PCBA TX or RX  
@@ -79,22 +66,16 @@ Namespace PhoneComm
         Public Function PC_MLinkGetUSBTransport(ByRef TransportType As Integer, ByRef SeqID As Integer, _
                                                 ByVal DeviceType As Integer, ByVal DeviceCount As Integer, ByRef DeviceProtocol As Integer) As Integer
 
-            Dim temp_result As Integer
 
-            temp_result = M_LinkGetUSBTransport(TransportType, SeqID, DeviceType, DeviceCount, DeviceProtocol)
-            PC_MLinkGetUSBTransport = temp_result
+            PC_MLinkGetUSBTransport = M_LinkGetUSBTransport(TransportType, SeqID, DeviceType, DeviceCount, DeviceProtocol)
         End Function
 
         Public Function PC_MLinkSendTestCmd(ByVal DataToSend As String, ByVal SeqID As Integer, ByVal CommandType As Integer) As Integer
-            'VB.net converted this to load more slowly so ref's cant be called directly as params
-            'so a temp_return function is called to start it up
-            Dim temp_result As Integer
             Dim temp_DataToSend As String
 
             temp_DataToSend = DataToSend & vbNullChar
 
-            temp_result = M_LinkSendTestCmd(temp_DataToSend, SeqID, CommandType)
-            PC_MLinkSendTestCmd = temp_result
+            PC_MLinkSendTestCmd = M_LinkSendTestCmd(temp_DataToSend, SeqID, CommandType)
         End Function
 
         ''' <summary>
@@ -102,15 +83,12 @@ Namespace PhoneComm
         ''' NumberMessages come back from the driver.
         ''' </summary>
         Public Function PC_MLinkRecvTestCmd(ByRef DataReceived As String, ByRef DataLength As Integer, ByVal TimeOut As Integer, ByRef NumberMessages As Integer, ByVal SeqID As Integer, ByVal CommandType As Integer) As Integer
-            'VB.net converted this to load more slowly so ref's cant be called directly as params
-            'so a temp_return function is called to start it up
-            Dim temp_result As Integer
             Dim temp_DataReceived As String = New String(vbNullChar, 30000)
             ' The length goes in holding the buffer capacity of 30000 and is passed by reference
             ' for the driver to update.
             Dim temp_DataLength As Integer = Len(temp_DataReceived)
 
-            temp_result = M_LinkRecvTestCmd(temp_DataReceived, temp_DataLength, TimeOut, NumberMessages, SeqID, CommandType)
+            PC_MLinkRecvTestCmd = M_LinkRecvTestCmd(temp_DataReceived, temp_DataLength, TimeOut, NumberMessages, SeqID, CommandType)
             ' InStr returns 1 when the driver wrote nothing, and 0 when no null appears in all
             ' 30000 characters. Both cases give an empty string instead of a cut.
             If InStr(1, temp_DataReceived, vbNullChar) <= 1 Then
@@ -120,7 +98,6 @@ Namespace PhoneComm
                 ' letter case. It is not trimmed.
                 DataReceived = UCase(Mid(temp_DataReceived, 1, InStr(1, temp_DataReceived, vbNullChar) - 1))
             End If
-            PC_MLinkRecvTestCmd = temp_result
         End Function
 
         ''' <summary>
@@ -128,70 +105,44 @@ Namespace PhoneComm
         ''' </summary>
         Public Function PC_MLinkGetDevStringDescr(ByVal SeqID As Integer, ByRef Descriptor As String, ByVal DescriptorType As Integer) As Integer
             Dim Description As String = New String(vbNullChar, 1000)
-            Dim temp_result As Integer
 
-            temp_result = M_LinkGetDevStringDescr(SeqID, Description, DescriptorType)
+            PC_MLinkGetDevStringDescr = M_LinkGetDevStringDescr(SeqID, Description, DescriptorType)
             Descriptor = Trim(Mid(Description, 1, InStr(1, Description, vbNullChar) - 1))
-            PC_MLinkGetDevStringDescr = temp_result
         End Function
 
         Public Function PC_MLinkGetLoggerConfig() As Integer
-            'VB.net converted this to load more slowly so ref's cant be called directly as params
-            'so a temp_return function is called to start it up
-            Dim temp_result As Integer
 
-            temp_result = M_LinkGetLoggerConfig()
-            PC_MLinkGetLoggerConfig = temp_result
+            PC_MLinkGetLoggerConfig = M_LinkGetLoggerConfig()
         End Function
 
         Public Function PC_MLinkSigExcepSetFile(ByVal Filename As String) As Integer
-            'VB.net converted this to load more slowly so ref's cant be called directly as params
-            'so a temp_return function is called to start it up
-            Dim temp_result As Integer
             Dim temp_Filename As String = Filename & vbNullChar
 
-            temp_result = M_LinkSigExcepSetFile(temp_Filename)
-            PC_MLinkSigExcepSetFile = temp_result
+            PC_MLinkSigExcepSetFile = M_LinkSigExcepSetFile(temp_Filename)
         End Function
 
         Public Function PC_MLinkSigExcep(ByRef ErrorState As Integer) As String
-
-            ' The driver's return value replaces this pre-filled string.
-            Dim SigExcStr As String = New String(vbNullChar, 2000)
-
-            SigExcStr = M_LinkSigExcep(ErrorState)
-            PC_MLinkSigExcep = SigExcStr
+            PC_MLinkSigExcep = M_LinkSigExcep(ErrorState)
         End Function
 
 
         Public Function PC_MLinkPollState(ByVal TimeOut As Integer, ByVal DesiredState As Integer) As Integer
-            Dim temp_result As Integer
 
-            temp_result = M_LinkPollState(TimeOut, DesiredState)
-            PC_MLinkPollState = temp_result
+            PC_MLinkPollState = M_LinkPollState(TimeOut, DesiredState)
         End Function
 
         Public Function PC_MLinkResetTCLogTimer() As Integer
-            Dim temp_result As Integer
 
-            temp_result = M_LinkResetTCLogTimer()
-            PC_MLinkResetTCLogTimer = temp_result
+            PC_MLinkResetTCLogTimer = M_LinkResetTCLogTimer()
         End Function
 
         Public Function PC_MLinkSetTCLogger(ByVal Filename As String, ByVal LoggerState As Integer) As Integer
-            'VB.net converted this to load more slowly so ref's cant be called directly as params
-            'so a temp_return function is called to start it up
-            Dim temp_result As Integer
             Dim temp_Filename As String = Filename & vbNullChar
 
-            temp_result = M_LinkSetTCLogger(temp_Filename, LoggerState)
-            PC_MLinkSetTCLogger = temp_result
+            PC_MLinkSetTCLogger = M_LinkSetTCLogger(temp_Filename, LoggerState)
         End Function
 
         Public Function PC_MLinkAddBLANIntfc(ByVal IP As String, ByVal Port As Integer, ByVal DeviceType As Integer) As Integer
-            'VB.net converted this to load more slowly so ref's cant be called directly as params
-            'so a temp_return function is called to start it up
-            Dim temp_result As Integer
             Dim temp_Port As String
             Dim temp_IP As String
 
@@ -199,45 +150,36 @@ Namespace PhoneComm
             ' The integer port is sent as decimal text, so 5000 becomes "5000" followed by a null.
             temp_Port = Port & vbNullChar
 
-            temp_result = M_LinkAddBLANIntfc(temp_IP, temp_Port, DeviceType)
-            PC_MLinkAddBLANIntfc = temp_result
+            PC_MLinkAddBLANIntfc = M_LinkAddBLANIntfc(temp_IP, temp_Port, DeviceType)
         End Function
 
         ''' <summary>
         ''' This looks up the text for a driver error number.
         ''' </summary>
         Public Function PC_MLinkGetErrorStr(ByVal ErrorNumber As Integer, ByRef ErrorString As String) As Integer
-            Dim temp_result As Integer
             ' The error text buffer holds 65535 characters.
             Dim temp_str As String = New String(vbNullChar, 65535)
 
-            temp_result = M_LinkGetErrorStr(ErrorNumber, temp_str)
+            PC_MLinkGetErrorStr = M_LinkGetErrorStr(ErrorNumber, temp_str)
             ErrorString = Trim(Mid(temp_str, 1, InStr(1, temp_str, vbNullChar) - 1))
-            PC_MLinkGetErrorStr = temp_result
         End Function
 
         Public Function PC_MLinkGetCurrentBLANInfo(ByRef IP As String, ByRef Port As String, ByVal SeqID As Integer) As Integer
-            Dim temp_result As Integer
             Dim temp_IP As String = New String(vbNullChar, 50)
             Dim temp_Port As String = New String(vbNullChar, 50)
 
-            temp_result = M_LinkGetCurrentBLANInfo(temp_IP, temp_Port, SeqID)
+            PC_MLinkGetCurrentBLANInfo = M_LinkGetCurrentBLANInfo(temp_IP, temp_Port, SeqID)
             ' IP and port are cut at the first null but not trimmed, unlike the other string
             ' results.
             IP = Mid(temp_IP, 1, InStr(1, temp_IP, vbNullChar) - 1)
             Port = Mid(temp_Port, 1, InStr(1, temp_Port, vbNullChar) - 1)
-            PC_MLinkGetCurrentBLANInfo = temp_result
         End Function
 
         Public Function PC_MLinkTICommInit(ByVal Port As Integer, ByVal BaudRate As Integer, ByVal TimeOut As Integer) As Integer
-            'VB.net converted this to load more slowly so ref's cant be called directly as params
-            'so a temp_return function is called to start it up
-            Dim temp_result As Integer
             ' The driver path passed is the application folder, null-terminated.
             Dim temp_DriverPath As String = My.Application.Info.DirectoryPath & vbNullChar
 
-            temp_result = M_LinkTICommInit(temp_DriverPath, Port, BaudRate, TimeOut)
-            PC_MLinkTICommInit = temp_result
+            PC_MLinkTICommInit = M_LinkTICommInit(temp_DriverPath, Port, BaudRate, TimeOut)
         End Function
 
         ''' <summary>
@@ -245,23 +187,17 @@ Namespace PhoneComm
         ''' cannot be returned.
         ''' </summary>
         Public Function PC_MLinkTIExecCmd(ByVal Command_Renamed As String, ByVal Parameter1 As Integer, ByVal Parameter2 As Integer, ByVal Parameter3 As Integer, ByRef ReadData As String) As Integer
-            'VB.net converted this to load more slowly so ref's cant be called directly as params
-            'so a temp_return function is called to start it up
-            Dim temp_result As Integer
             Dim temp_ReadData As String = New String(vbNullChar, 5000)
             Dim temp_Command As String = Command_Renamed & vbNullChar
 
-            temp_result = M_LinkTIExecCmd(temp_Command, Parameter1, Parameter2, Parameter3, temp_ReadData)
+            PC_MLinkTIExecCmd = M_LinkTIExecCmd(temp_Command, Parameter1, Parameter2, Parameter3, temp_ReadData)
             ' The read data is cut at the first null but not trimmed.
             ReadData = Mid(temp_ReadData, 1, InStr(1, temp_ReadData, vbNullChar) - 1)
-            PC_MLinkTIExecCmd = temp_result
         End Function
 
         Public Function PC_MLinkTICommClose() As Integer
-            Dim temp_result As Integer
 
-            temp_result = M_LinkTICommClose()
-            PC_MLinkTICommClose = temp_result
+            PC_MLinkTICommClose = M_LinkTICommClose()
         End Function
 
         ''' <summary>
@@ -283,9 +219,10 @@ Namespace PhoneComm
             Dim temp_devId As Integer
             Dim temp_iparm As Integer
             Dim temp_iState As Integer
-            Dim temp_str0 As String
-            Dim temp_str1 As String = ""
-            Dim temp_wp1 = 0
+            Dim temp_ExcepStr As String
+            Dim temp_DatIn As String
+            Dim temp_DatRet As String = ""
+            Dim temp_ErrState = 0
             Dim temp_errCode As Integer
             Dim ErrCode As Integer
 
@@ -321,7 +258,8 @@ Namespace PhoneComm
             Dim temp_pDevTransp As Integer
             Dim temp_pSeqId As Integer
             Dim temp_pTcProt As Integer
-            Dim SeqID2 As Integer
+            Dim temp_DevIndex As Integer
+            Dim temp_CmdType As Integer
 
             ' A request without a Function token returns -2 and skips the Select Case.
             If temp_Function = "" Then
@@ -381,8 +319,8 @@ Namespace PhoneComm
                     Case "M_LINKSIGEXCEP"
 
                         ' The driver returns the exception text, which follows the error code.
-                        temp_str0 = PC_MLinkSigExcep(temp_wp1)
-                        StringOut = "pErrCode=" & temp_wp1 & "|pExcepStr=" & temp_str0
+                        temp_ExcepStr = PC_MLinkSigExcep(temp_ErrState)
+                        StringOut = "pErrCode=" & temp_ErrState & "|pExcepStr=" & temp_ExcepStr
 
                     Case "M_LINKGETDEVSTRINGDESCR"
                         ' Val reads only a leading number, so a missing or non-numeric token gives
@@ -457,24 +395,22 @@ Namespace PhoneComm
                         StringOut = "pDevTransp=" & temp_pDevTransp & "|pSeqID=" & temp_pSeqId & "|pTcProt=" & temp_pTcProt
 
                     Case "M_LINKSENDTESTCMD"
-                        SeqID = Val(GetTokenValue(StringIn, "DevIndex", "|"))
-                        TimeOut = Val(GetTokenValue(StringIn, "cmdType", "|"))
-                        ' The command data, sent with the command type held in TimeOut.
-                        temp_str0 = GetTokenValue(StringIn, "pDatIn", "|")
+                        temp_DevIndex = Val(GetTokenValue(StringIn, "DevIndex", "|"))
+                        temp_CmdType = Val(GetTokenValue(StringIn, "cmdType", "|"))
+                        ' The command data, sent with the command type.
+                        temp_DatIn = GetTokenValue(StringIn, "pDatIn", "|")
 
-                        ErrCode = PC_MLinkSendTestCmd(temp_str0, SeqID, TimeOut)
+                        ErrCode = PC_MLinkSendTestCmd(temp_DatIn, temp_DevIndex, temp_CmdType)
                         StringOut = ""
 
                     Case "M_LINKRECVTESTCMD"
                         TimeOut = Val(GetTokenValue(StringIn, "tmo", "|"))
-                        SeqID2 = Val(GetTokenValue(StringIn, "DevIndex", "|"))
-                        ' Despite the names, SeqID2 carries the device index and SeqID carries the
-                        ' command type into the last two arguments.
-                        SeqID = Val(GetTokenValue(StringIn, "cmdType", "|"))
-                        ErrCode = PC_MLinkRecvTestCmd(temp_str1, temp_pLen, TimeOut, temp_pNMsg, SeqID2, SeqID)
+                        temp_DevIndex = Val(GetTokenValue(StringIn, "DevIndex", "|"))
+                        temp_CmdType = Val(GetTokenValue(StringIn, "cmdType", "|"))
+                        ErrCode = PC_MLinkRecvTestCmd(temp_DatRet, temp_pLen, TimeOut, temp_pNMsg, temp_DevIndex, temp_CmdType)
                         ' The reply text, its length and the message count are returned as three
                         ' pipe-separated fields.
-                        StringOut = "pDatRet=" & temp_str1 & "|pLenOut=" & temp_pLen _
+                        StringOut = "pDatRet=" & temp_DatRet & "|pLenOut=" & temp_pLen _
                            & "|pMsgCnt=" & temp_pNMsg
 
                     Case Else
@@ -511,30 +447,20 @@ Namespace PhoneComm
         ''' </summary>
         Public Function PC_MLinkPollForUSBRFTray(ByRef data As String, ByVal timeout As Integer) As Integer
             Dim temp_data As String = New String(vbNullChar, 30000)
-            Dim tt As Integer
 
-
-            tt = M_LinkPollForUSBRFTray(temp_data, timeout)
+            PC_MLinkPollForUSBRFTray = M_LinkPollForUSBRFTray(temp_data, timeout)
 
             ' Unlike the other wrappers, the whole 30000-character buffer is handed back, trailing
             ' nulls included, with no cut at the first null.
             data = temp_data
-
-            PC_MLinkPollForUSBRFTray = tt
         End Function
 
         Public Function PC_MLinkConfigDescriptor(ByVal deviceid As Integer, ByRef descr As String, ByVal iparm As Integer, ByVal itype As Integer) As Integer
-            Dim _deviceid As Integer
-            Dim tt As Integer
             Dim _descr As Integer
 
-
-            _deviceid = deviceid
             _descr = descr
-            tt = M_LinkGetConfigDescriptor(_deviceid, _descr, iparm, itype)
+            PC_MLinkConfigDescriptor = M_LinkGetConfigDescriptor(deviceid, _descr, iparm, itype)
             descr = _descr
-
-            PC_MLinkConfigDescriptor = tt
         End Function
     End Class
 End Namespace
