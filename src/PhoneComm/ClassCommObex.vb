@@ -18,19 +18,19 @@ Public Class ClassCommObex
 
     'Class Constructor.
     Public Sub New()
-        Initialize_CommP2K()
+        Initialize_CommObex()
 
         dataset_valid = False
     End Sub  'New
 
 
     'This subroutine initializes the OBEX Command List
-    Private Sub Initialize_CommP2K()
+    Private Sub Initialize_CommObex()
         Dim currentrow As String
         Dim TCI_name As String
         Dim temp_array() As String
         Dim command_sequence As String
-        Dim FileNumber As String = "obex.tci"
+        Dim file_name As String = "obex.tci"
 
         OBEXCommandList = New Collection
 
@@ -38,16 +38,16 @@ Public Class ClassCommObex
             'Verify if relative or absolute path is given for the Driver Files folder
             If InStr(1, My.Application.Info.DirectoryPath, "\\view\") Or InStr(1, My.Application.Info.DirectoryPath, "syneto_test") Or InStr(1, My.Application.Info.DirectoryPath, "source_code") Then
                 'Open TCI file using absolute path
-                FileOpen(1, "Z:\syneto_test\generic_test_tools\drivers\Releases\" & FileNumber, OpenMode.Input)
+                FileOpen(1, "Z:\syneto_test\generic_test_tools\drivers\Releases\" & file_name, OpenMode.Input)
             Else
                 'Open the DEF file using relative path
-                FileOpen(1, My.Application.Info.DirectoryPath & "\" & FileNumber, OpenMode.Input)
+                FileOpen(1, My.Application.Info.DirectoryPath & "\" & file_name, OpenMode.Input)
             End If
         Catch ex As Exception
             Try
                 ' This third location is tried after either of the first two opens fails. If it
                 ' fails too, the list stays empty.
-                FileOpen(1, My.Application.Info.DirectoryPath & "\..\..\vis\test_vis\drivers\driver_files\tci_files\" & FileNumber, OpenMode.Input)
+                FileOpen(1, My.Application.Info.DirectoryPath & "\..\..\vis\test_vis\drivers\driver_files\tci_files\" & file_name, OpenMode.Input)
             Catch ex2 As Exception
                 Exit Sub
             End Try
@@ -120,12 +120,9 @@ Public Class ClassCommObex
 
 
         FileClose(1)
-    End Sub  'Initialize_CommP2K
+    End Sub  'Initialize_CommObex
 
     Public Shared Function ChooseCommMode(ByVal Mode As String) As Integer
-        Dim NewMode As String
-        NewMode = New String(ControlChars.NullChar, 256)
-
         'This variable will decide which driver to initilize (currently GNPO, PST & MLVI are only drivers supporting P2K)
 
         'This will help to initilize the GNPO driver (Libary GNPO Usage)
@@ -166,8 +163,8 @@ Public Class ClassCommObex
                 VirtualPort = 0
                 AnsGeneral = M_LinkStart(0, 0, 0, "", 0, "", 0)
                 ' The M_Link calls get the address and port with a trailing null character.
-                IPAddress = SocketsIP & Chr(0)
-                IPPort = SocketsPort & Chr(0)
+                IPAddress = SocketsIP & vbNullChar
+                IPPort = SocketsPort & vbNullChar
                 ' Only this add-interface result decides the return value; the M_LinkStart result
                 ' just above is overwritten.
                 AnsGeneral = M_LinkAddBLANIntfc(IPAddress, IPPort, 0)
@@ -264,8 +261,8 @@ Public Class ClassCommObex
                 Dim IPPort As String
                 VirtualPort = 0
                 AnsGeneral = M_LinkStart(0, 0, 0, "", 0, "", 0)
-                IPAddress = SocketsIP & Chr(0)
-                IPPort = SocketsPort & Chr(0)
+                IPAddress = SocketsIP & vbNullChar
+                IPPort = SocketsPort & vbNullChar
                 AnsGeneral = M_LinkAddBLANIntfc(IPAddress, IPPort, 1)
                 If AnsGeneral = 0 Then ChooseCommMode = 1 Else ChooseCommMode = AnsGeneral
                 CommMode = Mode
@@ -314,10 +311,7 @@ Public Class ClassCommObex
 
     'will take commands in peer's format.
     Public Function CMD(ByVal Command As String, ByVal parameters As String, ByRef result As String) As TCStatusP2K
-        Dim temp As String
         Dim Return_Val As ClassCommObex.TCStatusP2K
-
-        temp = New String(ControlChars.NullChar, 30000)
 
         Select Case UCase(Command)
             Case "OPEN_OBEX"
@@ -395,17 +389,12 @@ Public Class ClassCommObex
 
     ' Minimal implementation, more could be done later
     Private Function close_obex() As ClassCommObex.TCStatusP2K
-        Dim return_val As ClassCommObex.TCStatusP2K
-        Dim result As ClassCommObex.TCStatusP2K
-        Dim temp As String 'ok status string
+        Dim command As String
         Dim response As String = Nothing
 
         'disconnect obex
-        temp = "810013CB" & con_id.ToString("X8") & obex_id
-        result = DoCommandOBEX(temp, response)
-
-        return_val = result
-        close_obex = return_val
+        command = "810013CB" & con_id.ToString("X8") & obex_id
+        close_obex = DoCommandOBEX(command, response)
     End Function 'close_obex
 
     Private Function DoCommandOBEX(ByVal FullSendData As String, ByRef FullReturnData As String) As TCStatusP2K
@@ -418,7 +407,7 @@ Public Class ClassCommObex
             If PhoneCommLogging Then
 
                 Try
-                    ' The log uses file number 1, the same number Initialize_CommP2K uses for the
+                    ' The log uses file number 1, the same number Initialize_CommObex uses for the
                     ' TCI file.
                     FileOpen(1, My.Application.Info.DirectoryPath & "\" & "PhoneCommLogOBEX.txt", OpenMode.Append)
                     PrintLine(1, "")
@@ -665,7 +654,6 @@ Public Class ClassCommObex
         command = command.Insert(2, length.ToString("X4"))
         Dim Obex_resp As Integer = DoCommandOBEX(command, response)
         Dim progress_form As New file_transfer_progress
-        progress_form = New file_transfer_progress
         progress_form.AsyncShow()
         progress_form.BringToFront()
 
@@ -714,7 +702,6 @@ Public Class ClassCommObex
         command = command.Insert(2, length.ToString("X4"))
         Dim Obex_resp As Integer
         Dim progress_form As New file_transfer_progress
-        progress_form = New file_transfer_progress
         progress_form.AsyncShow()
         progress_form.BringToFront()
         ' A request with no name is repeated while the reply starts with 90. Every reply's body
@@ -927,19 +914,19 @@ Public Class ClassCommObex
 
         ' returns a packet based on the index
         Public Function buildpacket(ByVal index As Integer) As String
-            Dim packet_flags As String = "48"  'by default, always assume more data is coming 
-            If index = data.Count Then packet_flags = "49" 'if its the last bit of data, set the last bytes flag
+            Dim packet As String = "48"  'by default, always assume more data is coming 
+            If index = data.Count Then packet = "49" 'if its the last bit of data, set the last bytes flag
             ' index is 1-based, matching Collection. Reading a buffer also advances bytesreceived,
             ' so each index should be built once.
             Dim buffer() As Byte = data(index)
-            packet_flags &= (buffer.Length + 3).ToString("X4") 'add length flag
+            packet &= (buffer.Length + 3).ToString("X4") 'add length flag
             Dim b As Byte
             For Each b In buffer
-                packet_flags &= b.ToString("X2")
+                packet &= b.ToString("X2")
             Next
             ' For uploads this counts bytes sent, which the progress form compares with size.
             bytes_so_far = bytes_so_far + buffer.Length
-            Return packet_flags
+            Return packet
         End Function
     End Class
 

@@ -96,13 +96,13 @@ Public Class ClassTestCommand
     ''' </summary>
     Public ReadOnly Property timeout() As Integer
         Get
-            Dim timeout_infinite As Boolean
+            Dim timeout_found As Boolean
             Dim timeout_val As Integer
             Dim options_fields_array() As String
             Dim options_defaults_array() As String
 
             Dim i As Integer
-            timeout_infinite = False
+            timeout_found = False
             options_fields_array = Split(options_fields, ",")
             options_defaults_array = Split(options_values, ",")
 
@@ -110,7 +110,7 @@ Public Class ClassTestCommand
             For Each field_name As String In options_fields_array
                 Select Case field_name
                     Case "TIMEOUT"
-                        timeout_infinite = True
+                        timeout_found = True
                         ' A defaults list shorter than the names list leaves no value, so -1 is
                         ' returned.
                         If i > options_defaults_array.Length - 1 Then
@@ -124,7 +124,7 @@ Public Class ClassTestCommand
                 End Select
                 i = i + 1
             Next
-            If timeout_infinite = True Then
+            If timeout_found = True Then
                 timeout = timeout_val
             Else
                 timeout = -1

@@ -53,8 +53,8 @@ Public Class ClassBootCommand
     ''' </summary>
     Public ReadOnly Property timeout() As Integer
         Get
-            Dim INT_TO As Integer
-            Dim IsTO As Boolean
+            Dim timeout_val As Integer
+            Dim timeout_found As Boolean
             Dim str_options_fields() As String
             Dim str_options_values() As String
             Dim i As Integer
@@ -62,22 +62,22 @@ Public Class ClassBootCommand
             str_options_fields = Split(options_fields, ",")
             str_options_values = Split(options_values, ",")
             i = 0
-            For Each tmp As String In str_options_fields
-                If tmp = "TIMEOUT" Then
-                    IsTO = True
+            For Each field_name As String In str_options_fields
+                If field_name = "TIMEOUT" Then
+                    timeout_found = True
                     ' A TIMEOUT name with no value at its position gives -1 rather than 0.
                     If i > str_options_values.Length - 1 Then
-                        INT_TO = -1
+                        timeout_val = -1
                     Else
                         ' Val reads only a leading number, so "250ms" gives 250, and blank or
                         ' non-numeric text gives 0, not -1.
-                        INT_TO = Val(str_options_values(i))
+                        timeout_val = Val(str_options_values(i))
                     End If
                 End If
                 i = i + 1
             Next
-            If IsTO = True Then
-                timeout = INT_TO
+            If timeout_found = True Then
+                timeout = timeout_val
             Else
                 timeout = -1
             End If
@@ -134,16 +134,12 @@ Public Class ClassCommBoot
     End Sub
 
     Private Sub Initialize_CommBoot()
-        Dim cmd_name As String
         Dim cmd_info As String
         Dim description As String
-        Dim tmp_array() As String
+        Dim fields() As String
         Dim name As String
-        Dim rx_response As String
-        Dim options_fields() As String
-        Dim options_defaults() As String
         Dim read As Boolean
-        Dim bootc As ClassBootCommand
+        Dim boot_command As ClassBootCommand
 
         Dim file_name As String = "Boot.bci"
 
@@ -191,31 +187,29 @@ Public Class ClassCommBoot
                 ' Columns used: 1 name, 2 response, 3 option names, 4 option defaults, 5 read
                 ' flag, 6 description. Column 0 is ignored. A row with fewer than 7 columns throws
                 ' and ends loading there.
-                tmp_array = Split(cmd_info, vbTab)
+                fields = Split(cmd_info, vbTab)
                 ' Double quotes are removed everywhere in the field, not only at its ends.
-                description = Trim(tmp_array(6)).Replace("""", "")
-                name = Trim(tmp_array(1)).Replace("""", "")
+                description = Trim(fields(6)).Replace("""", "")
+                name = Trim(fields(1)).Replace("""", "")
                 ' Any non-empty fifth column, even "0", sets read to True.
-                If (tmp_array(5) = "") Then
+                If (fields(5) = "") Then
                     read = False
                 Else
                     read = True
                 End If
-                bootc = New ClassBootCommand(name, _
-                                       Trim(tmp_array(2)).Replace("""", ""), _
-                                       Trim(tmp_array(3)).Replace("""", ""), _
-                                       Trim(tmp_array(4)).Replace("""", ""), _
+                boot_command = New ClassBootCommand(name, _
+                                       Trim(fields(2)).Replace("""", ""), _
+                                       Trim(fields(3)).Replace("""", ""), _
+                                       Trim(fields(4)).Replace("""", ""), _
                                        description, read)
-                BootCommandList.Add(bootc, name)
+                BootCommandList.Add(boot_command, name)
             Loop
         Catch ex As Exception
             'Exit of while when end of file has reached is considered normal
         End Try
 
-        ' FileClose takes an array of file numbers. This closes file 1, the number used by every
-        ' FileOpen above.
-        Dim FileNumber(0) As Integer : FileNumber(0) = 1
-        FileClose(FileNumber)
+        ' File 1 is the number used by every FileOpen above.
+        FileClose(1)
     End Sub
 
     'ExecTime:
@@ -229,7 +223,7 @@ Public Class ClassCommBoot
 
     Public Function ExecTime() As Decimal
         ' NUL-filled buffer that the driver writes the time into as text.
-        Dim CmdExecTimeStr As String = New String(Chr(0), 1000)
+        Dim CmdExecTimeStr As String = New String(vbNullChar, 1000)
 
         If (GNPODriverInitialized = True) Then
             ' Assigned as the text "99999", so ExecTime returns 99999 under GNPO.
@@ -270,7 +264,7 @@ Public Class ClassCommBoot
     Public Function CMD(ByVal Command As String, ByVal parameters As String, ByRef result As String) As TCStatusP2K
         ' 30000 characters is the most one read can return on PST, because its length is passed as
         ' the read size.
-        Dim ResponseString As String = New String(Chr(0), 30000)
+        Dim ResponseString As String = New String(vbNullChar, 30000)
         Dim Count As Integer
         Dim IsSequenceCmd As Integer
 
@@ -356,7 +350,7 @@ Public Class ClassCommBoot
     End Function
 
     Public Function BOOTCMD_READONLY(ByRef HexOut As String, ByRef RxDatSizeRet As Integer) As TCStatusP2K
-        Dim ResponseString As String = New String(Chr(0), 30000)
+        Dim ResponseString As String = New String(vbNullChar, 30000)
         Dim Count As Integer
         Dim IsSequenceCmd As Integer
 

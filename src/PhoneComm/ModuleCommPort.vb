@@ -87,7 +87,7 @@ Module ModuleCommPort
 			Dim TmpBuffer As String = FormMainPtr.SerialPort.ReadExisting
 		Else
 			' Only bytes pending at this moment are taken; later arrivals stay in the port.
-			size = CInt(FormMainPtr.SerialPort.BytesToRead)
+			size = FormMainPtr.SerialPort.BytesToRead
 			For i = 0 To size - 1
 				TempBufferData = TempBufferData & Dec2Hex(FormMainPtr.SerialPort.ReadByte, 1)
 			Next i
@@ -383,7 +383,7 @@ ToggleDTR_Error:
         Dim TimeOutPoint As Single
         Dim CmdWaitTime As Single
         Dim TimeCheck As Single
-        Dim First As Integer = 0
+        Dim BytesToRead As Integer = 0
 
         TimeOutPoint = CSng(Timer)
         CmdWaitTime = CmdTimeout
@@ -394,18 +394,18 @@ ToggleDTR_Error:
         End If
 
         ' TimeCheck starts at 0, so the first pass always runs.
-        Do Until First >= 1 Or TimeCheck > TimeOutPoint + CmdWaitTime
-            First = ModuleGlobalVariables.FormMainPtr.SerialPort.BytesToRead
+        Do Until BytesToRead >= 1 Or TimeCheck > TimeOutPoint + CmdWaitTime
+            BytesToRead = ModuleGlobalVariables.FormMainPtr.SerialPort.BytesToRead
             System.Windows.Forms.Application.DoEvents()
             TimeCheck = CSng(Timer)
         Loop
 
-        If First = 0 And TimeCheck > TimeOutPoint + CmdWaitTime Then
+        If BytesToRead = 0 And TimeCheck > TimeOutPoint + CmdWaitTime Then
             Return 0
         Else
             ' Re-read to include bytes that arrived after the first one was seen.
-            First = ModuleGlobalVariables.FormMainPtr.SerialPort.BytesToRead
-            For n = 0 To First - 1
+            BytesToRead = ModuleGlobalVariables.FormMainPtr.SerialPort.BytesToRead
+            For n = 0 To BytesToRead - 1
                 PollData = PollData & Dec2Hex(ModuleGlobalVariables.FormMainPtr.SerialPort.ReadByte, 1)
             Next
 

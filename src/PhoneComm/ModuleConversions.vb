@@ -181,7 +181,7 @@ Module ModuleConversions
 	Public Function Hex2Ascii(ByRef HexIn As String, Optional ByVal ZeroasNull As Boolean = False) As String
 		
 		Dim RetVal As String
-		Dim n3 As Short
+		Dim CharCode As Short
 		Dim HexLen As Short
 		Dim i As Integer
 		
@@ -197,15 +197,15 @@ Module ModuleConversions
 				
 				'-- Loop once for each pair of digits in the hex number
 				For i = 1 To Len(HexIn) / 2
-					n3 = CShort(Hex2Dec(Mid(HexIn, (i * 2) - 1, 2)))
-					If n3 = 0 Then
+					CharCode = CShort(Hex2Dec(Mid(HexIn, (i * 2) - 1, 2)))
+					If CharCode = 0 Then
 						If Not ZeroasNull Then
 							RetVal = RetVal & " " '' Display spaces instead of nulls
 						Else
 							RetVal = RetVal & ""
 						End If
 					Else
-						RetVal = RetVal & Chr(n3)
+						RetVal = RetVal & Chr(CharCode)
 					End If
 				Next i
 			Catch
@@ -227,7 +227,7 @@ Module ModuleConversions
 		Dim strSubL As String = Nothing '' sub left string of data
 		Do While data.Length > 0
 			'' separate the data
-			strSubL = data.Substring(0, 1).ToString()
+			strSubL = data.Substring(0, 1)
 			''ASCII converted to Character Code
 			strSubL = Asc(strSubL)
 			''Character Code converted to hexadecimal string

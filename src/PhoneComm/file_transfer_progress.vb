@@ -100,17 +100,17 @@ Public Class file_transfer_progress
         Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
             With e.Graphics
                 .Clear(Color.Black)
-                ' A is the icon's top edge. |sin(t*pi)| repeats every second: with Height 100, t =
-                ' 0 gives A = 85 (bottom) and t = 0.5 gives A = 0 (top).
-                Dim A As Integer = (Me.Height - 15) * _
+                ' |sin(t*pi)| repeats every second: with Height 100, t = 0 gives IconTop = 85 (bottom)
+                ' and t = 0.5 gives IconTop = 0 (top).
+                Dim IconTop As Integer = (Me.Height - 15) * _
                 (1 - Math.Abs(Math.Sin(Me.m_TimeStamp * Math.PI)))
-                Dim FS As System.IO.Stream = Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("PhoneComm.BlueRoom.ico")
-                Dim iconn As System.Drawing.Icon = New System.Drawing.Icon(FS)
+                Dim IconStream As System.IO.Stream = Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("PhoneComm.BlueRoom.ico")
+                Dim AnimationIcon As System.Drawing.Icon = New System.Drawing.Icon(IconStream)
 
                 ' Subtracting 15 centres an icon about 30 pixels wide.
-                .DrawIcon(iconn, Me.Width \ 2 - 15, A)
-                iconn.Dispose()
-                FS.Dispose()
+                .DrawIcon(AnimationIcon, Me.Width \ 2 - 15, IconTop)
+                AnimationIcon.Dispose()
+                IconStream.Dispose()
             End With
         End Sub
 
