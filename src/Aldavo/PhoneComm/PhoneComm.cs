@@ -849,7 +849,7 @@ namespace Aldavo.PhoneComm
                         m_engine.EnqueueCommand(cmd);
                     }
 
-                    String s = device.NetworkInfo;
+                    String networkInfo = device.NetworkInfo;
 
                     NotifyDeviceListeners(ECommandNumber.DEVICE_ADDED,
                                           device);
@@ -1101,18 +1101,18 @@ namespace Aldavo.PhoneComm
         public void SyncDevice(IDevice device)
         {
             // Querying these in manual mode.
-            String str1 = device.ClientInfo;
-            String str2 = device.VersionInfo;
-            String str3 = device.DeviceInfo;
+            String clientInfo = device.ClientInfo;
+            String versionInfo = device.VersionInfo;
+            String deviceInfo = device.DeviceInfo;
 
             CommandItem cmd = new CommandItem(ECommandNumber.SYNC_START);
             cmd.Object = device;
-            String tmp = "history" + DateTime.Now.ToString("_%Hmmss") + ".xml";
+            String historyFileName = "history" + DateTime.Now.ToString("_%Hmmss") + ".xml";
             String historyPath = m_settings.UserFolder +
                                     "\\" +
                                     device.SerialNumber +
                                     "\\" +
-                                 tmp;
+                                 historyFileName;
 
             cmd.Object2 = historyPath as Object;
             m_engine.EnqueueCommand(cmd);
