@@ -186,9 +186,9 @@ Namespace PhoneComm
         ''' This runs a command through the TI link. Replies longer than the 5000-character buffer
         ''' cannot be returned.
         ''' </summary>
-        Public Function PC_MLinkTIExecCmd(ByVal Command_Renamed As String, ByVal Parameter1 As Integer, ByVal Parameter2 As Integer, ByVal Parameter3 As Integer, ByRef ReadData As String) As Integer
+        Public Function PC_MLinkTIExecCmd(ByVal CommandName As String, ByVal Parameter1 As Integer, ByVal Parameter2 As Integer, ByVal Parameter3 As Integer, ByRef ReadData As String) As Integer
             Dim temp_ReadData As String = New String(vbNullChar, 5000)
-            Dim temp_Command As String = Command_Renamed & vbNullChar
+            Dim temp_Command As String = CommandName & vbNullChar
 
             PC_MLinkTIExecCmd = M_LinkTIExecCmd(temp_Command, Parameter1, Parameter2, Parameter3, temp_ReadData)
             ' The read data is cut at the first null but not trimmed.

@@ -549,7 +549,7 @@ NoDataReceived:
         StringOut = "PCVERS=" & My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & My.Application.Info.Version.Revision
 
       Case "COM_DSRSTATE"
-        StringOut = "COM_DSRSTATE=" & CStr(COM_DSRState)
+        StringOut = "COM_DSRSTATE=" & COM_DSRState
         FunctionInterface = 1
 
       Case "COM_IP_PORT"
@@ -557,15 +557,15 @@ NoDataReceived:
         FunctionInterface = 1
 
       Case "COM_BAUDRATE"
-        StringOut = "COM_BAUDRATE=" & CStr(COM_BaudRate)
+        StringOut = "COM_BAUDRATE=" & COM_BaudRate
         FunctionInterface = 1
 
       Case "COM_PORTNUMBER"
-        StringOut = "COM_PORTNUMBER=" & CStr(COM_PortNumber)
+        StringOut = "COM_PORTNUMBER=" & COM_PortNumber
         FunctionInterface = 1
 
       Case "COM_CMDTIMEOUT"
-        StringOut = "COM_CMDTIMEOUT=" & CStr(COM_CmdTimeout)
+        StringOut = "COM_CMDTIMEOUT=" & COM_CmdTimeout
         FunctionInterface = 1
 
       Case "COM_MODE"
@@ -581,11 +581,11 @@ NoDataReceived:
         FunctionInterface = 1
 
       Case "SOCKETS_PORT"
-        StringOut = "SOCKETS_PORT=" & CStr(Sockets_Port)
+        StringOut = "SOCKETS_PORT=" & Sockets_Port
         FunctionInterface = 1
 
       Case "VIRTUAL_PORT"
-        StringOut = "VIRTUAL_PORT=" & CStr(Virtual_Port)
+        StringOut = "VIRTUAL_PORT=" & Virtual_Port
         FunctionInterface = 1
 
       Case "COMMAND_EXECUTION_TIME"
@@ -739,7 +739,7 @@ NoDataReceived:
     Finally
     ' Closed by the Log token that opened it, as SETPHONECOMMLOGGINGMODE may change the mode.
     If (LogState = "YES") Then
-      PrintLine(1, "Function return value: " & CStr(FunctionInterface))
+      PrintLine(1, "Function return value: " & FunctionInterface)
       PrintLine(1, "StringOut value: " & StringOut)
       FileClose(1)
     End If
@@ -950,7 +950,7 @@ ERROR_HANDLER:
             ReturnStatus = CType(SendSerial(FullSendData), TCStatusQC)
 
             If (LogCommandtoFile) Then
-              PrintLine(1, Now() & "  Status of SendSerial is " & CStr(ReturnStatus))
+              PrintLine(1, Now() & "  Status of SendSerial is " & ReturnStatus)
             End If
           Else
             If (LogCommandtoFile) Then
@@ -960,7 +960,7 @@ ERROR_HANDLER:
             ReturnStatus = CType(SendUSB(FullSendData, False), TCStatusQC)
 
             If (LogCommandtoFile) Then
-              PrintLine(1, Now() & "  Status of SendUSB is " & CStr(ReturnStatus))
+              PrintLine(1, Now() & "  Status of SendUSB is " & ReturnStatus)
             End If
           End If
         Else
@@ -984,7 +984,7 @@ ERROR_HANDLER:
 
             ReturnStatus = CType(ReceiveSerialQC(FullReturnData), TCStatusQC)
             If (LogCommandtoFile) Then
-              PrintLine(1, Now() & "  Status of ReceiveSerialQC is " & CStr(ReturnStatus))
+              PrintLine(1, Now() & "  Status of ReceiveSerialQC is " & ReturnStatus)
               If ReturnStatus <> TCStatusQC.Pass_ReceiveSerialQC Then
                 'error condition - dump unexpected (or no) data to log file
                 PrintLine(1, Now() & "  Data returned from radio " & FullReturnData)
@@ -999,7 +999,7 @@ ERROR_HANDLER:
             ReturnStatus = CType(ReceiveUSB(CmdType, FullReturnData, False), TCStatusQC)
 
             If (LogCommandtoFile) Then
-              PrintLine(1, Now() & "  Status of ReceiveUSB is " & CStr(ReturnStatus))
+              PrintLine(1, Now() & "  Status of ReceiveUSB is " & ReturnStatus)
               If ReturnStatus <> TCStatusQC.Pass_ReceiveSerialQC Then
                 'error condition - dump unexpected (or no) data to log file
                 PrintLine(1, Now() & "  Data returned from radio " & FullReturnData)
@@ -1059,7 +1059,7 @@ ERROR_HANDLER:
         ReturnStatus = ValidateCmdQC(CmdType, CmdCode, FullSendData, FullReturnData, HexOut)
 
         If (LogCommandtoFile) Then
-          PrintLine(1, Now() & "  Status of ValidateCmdQC is " & CStr(ReturnStatus))
+          PrintLine(1, Now() & "  Status of ValidateCmdQC is " & ReturnStatus)
         End If
 
         If (SerialSpyState) Then
