@@ -266,13 +266,13 @@ Public Class ClassCommBoot
         ' the read size.
         Dim ResponseString As String = New String(vbNullChar, 30000)
         Dim Count As Integer
-        Dim IsSequenceCmd As Integer
+        Dim ReadType As Integer
 
         Try
             If (GNPODriverInitialized = True) Then
             ElseIf (PSTDriverInitialized = True) Then
 
-                IsSequenceCmd = 2
+                ReadType = 2
                 'PST 6.0.2 driver supports multiple devices but requires the device number during initialization
                 AnsGeneral = PSTGetUSBTransport(TransportType, DeviceNumber, TCProtocolType, 15)
 
@@ -288,7 +288,7 @@ Public Class ClassCommBoot
                 ' read.
                 Count = Len(ResponseString)
 
-                AnsGeneral = PSTReadData(ResponseString, Count, CmdTimeout, IsSequenceCmd, DeviceNumber)
+                AnsGeneral = PSTReadData(ResponseString, Count, CmdTimeout, ReadType, DeviceNumber)
                 ' When nothing is read, result keeps the whole NUL-filled buffer.
                 If (Count > 0) Then
                     ResponseString = ResponseString.Substring(0, Count)
@@ -352,9 +352,9 @@ Public Class ClassCommBoot
     Public Function BOOTCMD_READONLY(ByRef HexOut As String, ByRef RxDatSizeRet As Integer) As TCStatusP2K
         Dim ResponseString As String = New String(vbNullChar, 30000)
         Dim Count As Integer
-        Dim IsSequenceCmd As Integer
+        Dim ReadType As Integer
 
-        IsSequenceCmd = 2
+        ReadType = 2
 
         If (GNPODriverInitialized = True) Then
         ElseIf (PSTDriverInitialized = True) Then
@@ -366,7 +366,7 @@ Public Class ClassCommBoot
             ' sees the reply length.
             RxDatSizeRet = Len(ResponseString)
 
-            AnsGeneral = PSTReadData(ResponseString, RxDatSizeRet, CmdTimeout, IsSequenceCmd, DeviceNumber)
+            AnsGeneral = PSTReadData(ResponseString, RxDatSizeRet, CmdTimeout, ReadType, DeviceNumber)
             ResponseString = ResponseString.Substring(0, RxDatSizeRet)
         ElseIf (MLinkDriverInitialized = True) Then
             AnsGeneral = M_LinkGetUSBTransport(TransportType, SequenceID, 15, DeviceNumber - 1, TCProtocolType)

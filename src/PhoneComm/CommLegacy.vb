@@ -4,15 +4,13 @@ Public Class CommLegacy
     Public Function RAW_DATA(ByVal HexIn As String, ByRef HexOut As String, ByRef FullSendData As String, ByRef FullReturnData As String, ByVal WritePort As Boolean) As CommP2K.TCStatusP2K
         Dim OpCode As String
         Dim CmdType As String
-        Dim Successp2k As CommP2K.TCStatusP2K
         OpCode = ""
         CmdType = "RawData"
 
         ' The input is sent unchanged; there is no opcode or header.
         FullSendData = HexIn
 
-        Successp2k = DoCommandLegacy("RAW_DATA", OpCode, CmdType, HexIn, HexOut, FullSendData, FullReturnData, WritePort)
-        RAW_DATA = Successp2k
+        RAW_DATA = DoCommandLegacy("RAW_DATA", OpCode, CmdType, HexIn, HexOut, FullSendData, FullReturnData, WritePort)
     End Function
 
 #Region "Functions Common to all/most commands and not user callable but require global variables"
