@@ -1301,7 +1301,7 @@ namespace Aldavo.PhoneComm
 
             if (IsShuttingDown)
             {
-                return 0x80100020;
+                return (uint)PCCSErrors.ECONA_CANCELLED;
             }
 
             if (s_DeviceCONACallbacks != null)

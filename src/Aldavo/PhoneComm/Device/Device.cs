@@ -64,7 +64,7 @@ namespace Aldavo.PhoneComm.Device
             
             if( requestCancel == true ) 
             {
-                    return 2148532256u; 
+                    return (uint)PCCSErrors.ECONA_CANCELLED; 
             }
             return (uint)PCCSErrors.CONA_OK; 
         }
@@ -231,10 +231,7 @@ namespace Aldavo.PhoneComm.Device
 		/// </summary>
 		public string FriendlyName
 		{
-			get{ 
-				string ret = m_device.pstrFriendlyName;
-				return ret;
-			}
+			get{ return m_device.pstrFriendlyName;}
 		}
 
 		/// <summary>
@@ -627,10 +624,10 @@ namespace Aldavo.PhoneComm.Device
 
             if (!IsConnected)
             { 
-                return 2149580800u;
+                return (uint)PCCSErrors.ECONA_DEVICE_NOT_FOUND;
             }
 
-            int aProperPollDelayMilliseconds = (-1 != suggestedDelayInMilliseconds) ? suggestedDelayInMilliseconds: DefaultPollDelayMilliseconds;
+            int pollDelayMilliseconds = (-1 != suggestedDelayInMilliseconds) ? suggestedDelayInMilliseconds: DefaultPollDelayMilliseconds;
 
 			string queryResponse = null;
 
@@ -653,9 +650,9 @@ namespace Aldavo.PhoneComm.Device
                             break;
                         }
 
-                        catalogs.TaskStatus status2 = new catalogs.TaskStatus(outerOperationId, false);
+                        catalogs.TaskStatus taskStatus = new catalogs.TaskStatus(outerOperationId, false);
                         pollingTimedOut = true;
-                        if (PCCSErrors.CONA_OK != (status = status2.ExecuteRequest(this, ref queryResponse)))
+                        if (PCCSErrors.CONA_OK != (status = taskStatus.ExecuteRequest(this, ref queryResponse)))
                         {
                             throw new catalogs.ExecuteRequestFailedException("Status request failed with error: " + status.ToString());
                         }
@@ -666,7 +663,7 @@ namespace Aldavo.PhoneComm.Device
                             break;
                         }
 
-                        System.Threading.Thread.Sleep(aProperPollDelayMilliseconds * (pollRound <= 10 ? pollRound : 10));
+                        System.Threading.Thread.Sleep(pollDelayMilliseconds * (pollRound <= 10 ? pollRound : 10));
                         if (pollRound > 30)
                         {
                             TRACE.LINE("Poll limit reached, terminating request polling.");
@@ -708,7 +705,7 @@ namespace Aldavo.PhoneComm.Device
 			uint enStatus = 0;
 
 			if(!IsConnected) 
-				return 2149580800u;
+				return (uint)PCCSErrors.ECONA_DEVICE_NOT_FOUND;
 
 			
 			strXmlOutput = null;
@@ -721,15 +718,15 @@ namespace Aldavo.PhoneComm.Device
             {
                 if (strXmlOutput.Equals("error"))
                 {
-                    enStatus = 2148532240u;
+                    enStatus = (uint)PCCSErrors.ECONA_UNKNOWN_ERROR;
                 }
                 if (strXmlOutput.Equals("cancel"))
                 {
-                    enStatus = 2148532256u;
+                    enStatus = (uint)PCCSErrors.ECONA_CANCELLED;
                 }
             }
 
-			if (2148532241u == enStatus && EDeviceValidity.Catalogs == DeviceValidity)
+			if ((uint)PCCSErrors.ECONA_UNKNOWN_ERROR_DEVICE == enStatus && EDeviceValidity.Catalogs == DeviceValidity)
 			{
 				throw new catalogs.MobileClientNotRespondingException("Mobile client not responding to request: "+query.ToString());
 			}
@@ -1084,7 +1081,7 @@ namespace Aldavo.PhoneComm.Device
 				int currentMessageLength = (strMessage.Length - (curSegmentNo * smsMaxLength)) > smsMaxLength? smsMaxLength : (strMessage.Length - (curSegmentNo * smsMaxLength));
 				string strCurrentMessage = strMessage.Substring(curSegmentNo*smsMaxLength, currentMessageLength);
 				enStatus = RunCatalogsRequest(new catalogs.SendSMS(strPhoneNumber, strCurrentMessage), ref strXmlQueryRet);
-				if(2149580806u == enStatus)
+				if((uint)PCCSErrors.ECONA_CONNECTION_LOST == enStatus)
 				{
 					enStatus = 0;
 				}
@@ -1290,18 +1287,18 @@ namespace Aldavo.PhoneComm.Device
 
 			if( PCCSErrors.CONA_OK != ret ) 
 			{
-				AldavoError fire = AldavoError.ERR_ENDPOINT_RECEIVE_FILE;
+				AldavoError transferError = AldavoError.ERR_ENDPOINT_RECEIVE_FILE;
 
 				switch( ret )
 				{
 					case PCCSErrors.ECONA_CONNECTION_LOST:
-						fire = AldavoError.ERR_TRANSFER_PC_TO_DIR_ERR;
+						transferError = AldavoError.ERR_TRANSFER_PC_TO_DIR_ERR;
 						break;
 					case PCCSErrors.ECONA_MEMORY_FULL:
-                        fire = AldavoError.ERR_ENDPOINT_MEMORY_FULL;
+                        transferError = AldavoError.ERR_ENDPOINT_MEMORY_FULL;
 						break;
 					case PCCSErrors.ECONA_CURRENT_FOLDER_NOT_FOUND:
-						fire = AldavoError.ERR_TARGET_NOT_FOUND;
+						transferError = AldavoError.ERR_TARGET_NOT_FOUND;
 						break;
 					default:
 						break;
@@ -1309,11 +1306,11 @@ namespace Aldavo.PhoneComm.Device
 
 				if( EFileTransferDirection.FromPC == fti.Direction ) 
 				{
-					fti.FireTransferCompleted((uint)fire, fti.Filename);
+					fti.FireTransferCompleted((uint)transferError, fti.Filename);
 				} 
 				else 
 				{
-					fti.FireTransferCompleted((uint)fire, Path.GetFileName(fti.SourceFile));
+					fti.FireTransferCompleted((uint)transferError, Path.GetFileName(fti.SourceFile));
 				}
 			}
             TRACE.END(this);
@@ -1895,15 +1892,15 @@ namespace Aldavo.PhoneComm.Device
 					{	
 						XPathNodeIterator fieldsIterator = node.SelectChildren(XPathNodeType.All);
 
-						XPathNavigator fw = null;
+						XPathNavigator field = null;
 
 						while(fieldsIterator.MoveNext())
 						{
-							fw = fieldsIterator.Current;
-							switch(fw.Name)
+							field = fieldsIterator.Current;
+							switch(field.Name)
 							{
 								case "identification":
-									m_DeviceModel = fw.Value;
+									m_DeviceModel = field.Value;
 									break;
 							}
 						}
