@@ -849,7 +849,7 @@ namespace Aldavo.PhoneComm
                         m_engine.EnqueueCommand(cmd);
                     }
 
-                    String networkInfo = device.NetworkInfo;
+                    _ = device.NetworkInfo;
 
                     NotifyDeviceListeners(ECommandNumber.DEVICE_ADDED,
                                           device);
@@ -1101,9 +1101,9 @@ namespace Aldavo.PhoneComm
         public void SyncDevice(IDevice device)
         {
             // Querying these in manual mode.
-            String clientInfo = device.ClientInfo;
-            String versionInfo = device.VersionInfo;
-            String deviceInfo = device.DeviceInfo;
+            _ = device.ClientInfo;
+            _ = device.VersionInfo;
+            _ = device.DeviceInfo;
 
             CommandItem cmd = new CommandItem(ECommandNumber.SYNC_START);
             cmd.Object = device;
