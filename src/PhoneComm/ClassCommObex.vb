@@ -27,9 +27,9 @@ Public Class ClassCommObex
     'This subroutine initializes the OBEX Command List
     Private Sub Initialize_CommObex()
         Dim currentrow As String
-        Dim TCI_name As String
-        Dim temp_array() As String
-        Dim command_sequence As String
+        Dim command_explanation As String
+        Dim name_parts() As String
+        Dim command_name As String
         Dim file_name As String = "obex.tci"
 
         OBEXCommandList = New Collection
@@ -68,48 +68,48 @@ Public Class ClassCommObex
                 End If
 
 
-                Dim ResultUnitArray() As String = Split(currentrow, vbTab)
+                Dim fields() As String = Split(currentrow, vbTab)
 
                 Dim temp_cmd_params As String
-                If ResultUnitArray(2) = "" Then
+                If fields(2) = "" Then
                     temp_cmd_params = ""
                 Else
                     ' Mid from 4 for Len - 4 drops the first 3 characters and the last one.
                     ' Example: a 7-character field keeps characters 4 to 6.
-                    temp_cmd_params = Mid(ResultUnitArray(2), 4, Len(ResultUnitArray(2)) - 4)
+                    temp_cmd_params = Mid(fields(2), 4, Len(fields(2)) - 4)
                 End If
 
                 Dim temp_cmd_return As String
-                If ResultUnitArray(3) = "" Then
+                If fields(3) = "" Then
                     temp_cmd_return = ""
                 Else
-                    temp_cmd_return = Mid(ResultUnitArray(3), 4, Len(ResultUnitArray(3)) - 4)
+                    temp_cmd_return = Mid(fields(3), 4, Len(fields(3)) - 4)
                 End If
 
                 Dim temp_cmd_desc As String = ""
                 Dim temp_retval As String = ""
-                If ResultUnitArray.Length > 8 Then
-                    temp_cmd_desc = Trim(ResultUnitArray(8)).Replace("""", "")
+                If fields.Length > 8 Then
+                    temp_cmd_desc = Trim(fields(8)).Replace("""", "")
                 End If
-                If ResultUnitArray.Length > 9 Then
-                    temp_retval = Trim(ResultUnitArray(9)).Replace("""", "")
+                If fields.Length > 9 Then
+                    temp_retval = Trim(fields(9)).Replace("""", "")
                 End If
                 ' Column 1 is upper-cased and split at "-": the part before is the key, and the
-                ' part after, if any, is TCI_name.
-                temp_array = Split(UCase(ResultUnitArray(1)), "-")
-                command_sequence = Trim(temp_array(0))
-                TCI_name = ""
-                If temp_array.Length > 1 Then
-                    TCI_name = Trim(temp_array(1))
+                ' part after, if any, is command_explanation.
+                name_parts = Split(UCase(fields(1)), "-")
+                command_name = Trim(name_parts(0))
+                command_explanation = ""
+                If name_parts.Length > 1 Then
+                    command_explanation = Trim(name_parts(1))
                 End If
 
-                Dim Command As New ClassTestCommand(command_sequence, TCI_name, _
-                                                    temp_cmd_params, temp_cmd_return, Trim(ResultUnitArray(4)).Replace("""", ""), Trim(ResultUnitArray(5)).Replace("""", ""), _
-                                                    Trim(ResultUnitArray(6)).Replace("""", ""), Trim(ResultUnitArray(7)).Replace("""", ""), temp_cmd_desc, temp_retval)
+                Dim Command As New ClassTestCommand(command_name, command_explanation, _
+                                                    temp_cmd_params, temp_cmd_return, Trim(fields(4)).Replace("""", ""), Trim(fields(5)).Replace("""", ""), _
+                                                    Trim(fields(6)).Replace("""", ""), Trim(fields(7)).Replace("""", ""), temp_cmd_desc, temp_retval)
 
-                ' command_sequence is the Collection key. A duplicate key throws, and the catch
+                ' command_name is the Collection key. A duplicate key throws, and the catch
                 ' below then ends loading, so later rows are not added.
-                OBEXCommandList.Add(Command, command_sequence)
+                OBEXCommandList.Add(Command, command_name)
 
             End While
         Catch ex As Exception

@@ -84,7 +84,7 @@ Module ModuleCommPort
 
 
 		If ClearBuffer = True Then
-			Dim TmpBuffer As String = FormMainPtr.SerialPort.ReadExisting
+			FormMainPtr.SerialPort.ReadExisting()
 		Else
 			' Only bytes pending at this moment are taken; later arrivals stay in the port.
 			size = FormMainPtr.SerialPort.BytesToRead
